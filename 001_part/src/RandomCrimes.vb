@@ -95,7 +95,7 @@ Public Class RandomCrimes : Inherits Script
     End Sub
 
     'Input
-    Private Sub keyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
+    Private Sub keyDown(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles MyBase.KeyDown
         'Exit if bad environment
         If Not bModOK Then
             Return
@@ -111,7 +111,7 @@ Public Class RandomCrimes : Inherits Script
         End If
 
     End Sub
-    Private Sub keyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyUp
+    Private Sub keyUp(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles MyBase.KeyUp
         'Exit if bad environment
         If Not bModOK Then
             Return

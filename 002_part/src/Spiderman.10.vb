@@ -442,6 +442,18 @@ Partial Public Class Spiderman
         Public playerPed As Boolean
         Public [bOK] As Boolean
         Public [sModel] As String
+        Public Sub New(ByVal sModelName As String)
+            sModel = sModelName
+            ' An empty model name stands for the player's own model (mPlayerModel, see
+            ' changePlayerModel), which is always usable.
+            If sModel = "" Then
+                playerPed = True
+                bOK = True
+            Else
+                mModel = New Model(sModel)
+                bOK = Native.Function.Call(Of Boolean)("IS_MODEL_IN_CDIMAGE", mModel.Hash)
+            End If
+        End Sub
     End Class
 
     Private Class TPhoto

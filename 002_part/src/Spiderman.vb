@@ -250,6 +250,171 @@ Partial Public Class Spiderman
     Private photoPreviewFullScreenMode As Boolean
     Private photoFont As GTA.Font
 
+    'Constructor
+    Public Sub New()
+
+        'Set tick interval, close to the 10 ms steps the Wait loops use
+        Me.Interval = 10
+
+        'Create random generator
+        TRandom = New Random(Now.Millisecond)
+
+        'Get my Hash
+        SomeNativeCalls.getMyHash()
+
+        'Check if is online
+        bModOK = Not (Native.Function.Call(Of Boolean)("IS_NETWORK_SESSION") AndAlso Not Native.Function.Call(Of Boolean)("IS_PARTY_MODE") AndAlso Not Native.Function.Call(Of Boolean)("IS_IN_LAN_MODE"))
+        myNative = New SomeNativeCalls
+        myControl = New XControls
+        ' When inactive nothing is loaded and no handler is bound.
+        If Not bModOK Then
+            Return
+        End If
+
+        'Keys, written as key names (e.g. "F6")
+        hkActivate = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkActivate", "hotkeys", "F6", True))
+        hkWebShoot = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkWebShoot", "hotkeys", "E", True))
+        hkWebSwing = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkWebSwing", "hotkeys", "X", True))
+        hkPunchAttack = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkPunchAttack", "hotkeys", "R", True))
+        hkKickAttack = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkKickAttack", "hotkeys", "T", True))
+        hkDisarm = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkDisarm", "hotkeys", "G", True))
+        hkWebStun = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkWebStun", "hotkeys", "V", True))
+        hkJumpToSpot = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkJumpToSpot", "hotkeys", "B", True))
+        hkThrowVehicle = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkThrowVehicle", "hotkeys", "H", True))
+        hkTakePhotoMode = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkTakePhotoMode", "hotkeys", "P", True))
+        hkTakePhoto = [Enum].Parse(GetType(System.Windows.Forms.Keys), myNative.mainSettings.settingsGetString("hkTakePhoto", "hotkeys", "K", True))
+
+        'Pad buttons, written as XControls button numbers (0 = A, 1 = B, 2 = X, 3 = Y, 4 = LB, 5 = RB...)
+        xhkWebShoot = CShort(myNative.mainSettings.settingsGetString("xhkWebShoot", "xbox_buttons", "7", True))
+        xhkWebSwing = CShort(myNative.mainSettings.settingsGetString("xhkWebSwing", "xbox_buttons", "5", True))
+        xhkPunchAttack = CShort(myNative.mainSettings.settingsGetString("xhkPunchAttack", "xbox_buttons", "1", True))
+        xhkKickAttack = CShort(myNative.mainSettings.settingsGetString("xhkKickAttack", "xbox_buttons", "3", True))
+        xhkDisarm = CShort(myNative.mainSettings.settingsGetString("xhkDisarm", "xbox_buttons", "4", True))
+        xhkWebStun = CShort(myNative.mainSettings.settingsGetString("xhkWebStun", "xbox_buttons", "6", True))
+        xhkJumpToSpot = CShort(myNative.mainSettings.settingsGetString("xhkJumpToSpot", "xbox_buttons", "11", True))
+        xhkJump = CShort(myNative.mainSettings.settingsGetString("xhkJump", "xbox_buttons", "2", True))
+        xhkThrowVehicle = CShort(myNative.mainSettings.settingsGetString("xhkThrowVehicle", "xbox_buttons", "10", True))
+        xhkTakePhotoMode = CShort(myNative.mainSettings.settingsGetString("xhkTakePhotoMode", "xbox_buttons", "14", True))
+        xhkTakePhoto = CShort(myNative.mainSettings.settingsGetString("xhkTakePhoto", "xbox_buttons", "0", True))
+
+        'Flags, kept as "1" or "0" like the menu writes them back
+        bUsePlayerShakeFix = (myNative.mainSettings.settingsGetString("bUsePlayerShakeFix", "general", "0", True) = "1")
+        bUseHeadingFix = (myNative.mainSettings.settingsGetString("bUseHeadingFix", "general", "0", True) = "1")
+        bVideoEditorFix = (myNative.mainSettings.settingsGetString("bVideoEditorFix", "general", "0", True) = "1")
+        bStartWithPowersOn = (myNative.mainSettings.settingsGetString("bStartWithPowersOn", "general", "0", True) = "1")
+        useLeftStickForAirCamera = (myNative.mainSettings.settingsGetString("useLeftStickForAirCamera", "general", "0", True) = "1")
+
+        'Main menu
+        mMenu = New Menuz("Spiderman IV")
+        mMenu.addItem("modon", "Powers", "Turns the spider powers on or off.", CStr(bPowersOn), "", Nothing)
+        mMenu.addItem("invincible", "Invincible", "No damage while on.", CStr(bInvincible), "", Nothing)
+        mMenu.addItem("suits", "Suits", "Pick a suit, Z sets it as the initial suit.", "", "", Nothing)
+        mMenu.addItem("photos", "Photos", "Left/Right browse, F full screen, hold Delete 3 sec. to delete.", "", "", Nothing)
+        mMenu.addItem("controls", "Controls", "Keys and pad buttons.", "", "", Nothing)
+        mMenu.addItem("bUsePlayerShakeFix", "Player shake fix", "", CStr(bUsePlayerShakeFix), "", Nothing)
+        mMenu.addItem("bUseHeadingFix", "Heading fix", "", CStr(bUseHeadingFix), "", Nothing)
+        mMenu.addItem("videoEditorFix", "Video editor fix", "Hides the web object.", CStr(bVideoEditorFix), "", Nothing)
+        mMenu.addItem("bStartWithPowersOn", "Start with powers on", "", CStr(bStartWithPowersOn), "", Nothing)
+        mMenu.addItem("close", "Close", "", "", "", Nothing)
+
+        'Controls page, key / pad button
+        mControls = New Menuz("Controls")
+        mControls.addItem("", "Web shoot", "", hkWebShoot.ToString() & " / " & myControl.getButtonName(xhkWebShoot), "", Nothing)
+        mControls.addItem("", "Web swing", "", hkWebSwing.ToString() & " / " & myControl.getButtonName(xhkWebSwing), "", Nothing)
+        mControls.addItem("", "Punch", "", hkPunchAttack.ToString() & " / " & myControl.getButtonName(xhkPunchAttack), "", Nothing)
+        mControls.addItem("", "Kick", "", hkKickAttack.ToString() & " / " & myControl.getButtonName(xhkKickAttack), "", Nothing)
+        mControls.addItem("", "Disarm, rip driver", "", hkDisarm.ToString() & " / " & myControl.getButtonName(xhkDisarm), "", Nothing)
+        mControls.addItem("", "Web stun", "", hkWebStun.ToString() & " / " & myControl.getButtonName(xhkWebStun), "", Nothing)
+        mControls.addItem("", "Jump to spot", "", hkJumpToSpot.ToString() & " / " & myControl.getButtonName(xhkJumpToSpot), "", Nothing)
+        mControls.addItem("", "Jump (game's jump key)", "", myControl.getButtonName(xhkJump), "", Nothing)
+        mControls.addItem("", "Throw vehicle", "", hkThrowVehicle.ToString() & " / " & myControl.getButtonName(xhkThrowVehicle), "", Nothing)
+        mControls.addItem("", "Photo mode", "", hkTakePhotoMode.ToString() & " / " & myControl.getButtonName(xhkTakePhotoMode), "", Nothing)
+        mControls.addItem("", "Take photo", "", hkTakePhoto.ToString() & " / " & myControl.getButtonName(xhkTakePhoto), "", Nothing)
+        mControls.addItem("back", "Back", "", "", "", Nothing)
+
+        'Suits page; close goes after the suits, so loadSuits counts only suits
+        mSuits = New Menuz("Suits")
+        loadSuits()
+        mSuits.addItem("close", "Close", "", "", "", Nothing)
+        mPlayerModel = Player.Model
+        Dim sInitialSuit As String = myNative.mainSettings.settingsGetString("initial_suit", "general", "", True)
+        If sInitialSuit <> "" Then initialSuit = New TSuit(sInitialSuit)
+
+        'Lists
+        carsAroundPlayer = New List(Of GTA.Vehicle)
+        ripDriverExcludeList = New List(Of Integer)
+        spiderSenseSounds = New List(Of NIBSoundPlayer)
+        spiderSenseSoundsRandomList = New List(Of NIBSoundPlayer)
+        afterSwingAnims = New List(Of String)
+        afterSwingAnimsRandomList = New List(Of String)
+        possiblePedTargets = New List(Of GTA.Ped)
+        possibleVehTargets = New List(Of GTA.Vehicle)
+
+        'AnimSet
+        animSetMain = New AnimationSet("spiderman")
+        animSetDamage = New AnimationSet("spiderman_damage")
+
+        'Sounds
+        For i As Short = 1 To 5
+            webSounds.Add(New NIBSoundPlayer(".\Scripts\Spiderman Files\Sounds\web" & i & ".wav"))
+        Next
+        For i As Short = 1 To 4
+            spiderSenseSounds.Add(New NIBSoundPlayer(".\Scripts\Spiderman Files\Sounds\spidersense" & i & ".wav"))
+        Next
+        photoSound = New NIBSoundPlayer(".\Scripts\Spiderman Files\Sounds\shutter.wav")
+
+        'Textures, drawn as text when missing
+        Try
+            texTarget = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\Spiderman Files\Textures\target.png"))
+            texTargetG = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\Spiderman Files\Textures\target_ground.png"))
+            texCrosshair = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\Spiderman Files\Textures\crosshair.png"))
+            bTexturesOk = True
+        Catch ex As Exception
+            bTexturesOk = False
+        End Try
+
+        'Screen
+        targetFont = New GTA.Font(20.0F)
+        photoFont = New GTA.Font(24.0F)
+        screenCenter = New GTA.Vector2(Game.Resolution.Width / 2, Game.Resolution.Height / 2)
+        ' The photo preview fills half the screen, right of the menu.
+        photoSize = New GTA.Vector2(Game.Resolution.Width * 0.5, Game.Resolution.Height * 0.5)
+        photoPos = New GTA.Vector2(Game.Resolution.Width * 0.7, Game.Resolution.Height * 0.5)
+
+        'Targets: the ped and vehicle spheres sit one radius ahead, so they reach twice as far
+        maxDistTargetPed = 20
+        maxDistTargetVehicles = 100
+        maxDistTargetGround = 50
+        ' Counted in timer100MsTick calls: candidates every second, the target every 200 ms.
+        timeReloadTargets = 10
+        timeSetTargets = 2
+        webSwingDistance = 10
+
+        'Others
+        helicopterHangOnStartup = True
+        windSoundID = -1
+        bStartWindSound = True
+        nextJumpIdleAnimStartTime = 0.8
+        nextJumpIdleAnimTime = 0.9
+        nextJumpIdleAnimCoef = 1
+
+        'Events
+        AddHandler MyBase.Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler MyBase.ConsoleCommand, AddressOf console_CMD
+        AddHandler MyBase.PerFrameDrawing, AddressOf GraphicsEventHandler
+
+        'Mod menu
+        BindScriptCommand("modMenuAdded", AddressOf modMenuAdded)
+        BindScriptCommand("mainMenuShow", AddressOf mainMenuShow)
+        BindScriptCommand("mainMenuClose", AddressOf mainMenuClose)
+        waitForModMenuResponse()
+
+        If bStartWithPowersOn Then togglePowers(True)
+
+    End Sub
+
     Private Sub loadSuits()
         Try
             If Not System.IO.Directory.Exists(".\Scripts\Spiderman Files\Suits\") Then System.IO.Directory.CreateDirectory(".\Scripts\Spiderman Files\Suits\")
