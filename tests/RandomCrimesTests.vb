@@ -26,10 +26,15 @@ Public Class RandomCrimesTests
     <Fact>
     Public Sub CrimeOneSeatsADriverInANearbyCarWithTwoOrThreeArmedPassengersInAGroup()
         Dim rc As RandomCrimes = Start()
-        Dim nearCar As Vehicle = World.CreateVehicle("admiral", New Vector3(40, 0, World.GroundZ))
+        ' Cars all round, so one is within 50 of wherever the driver spawns.
+        For a As Integer = 0 To 15
+            World.CreateVehicle("admiral", Helper.HeadingToDirection(a * 22.5F) * 50 + Vector3.WorldUp * World.GroundZ)
+        Next
         Run(rc, "createRandomCrime1")
+        Assert.Equal(16, World.Vehicles.Count)
         Dim driver As Ped = World.Peds(0)
-        Assert.Same(nearCar, driver.CurrentVehicle)
+        Dim nearCar As Vehicle = driver.CurrentVehicle
+        Assert.NotNull(nearCar)
         Assert.Same(driver, nearCar.GetPedOnSeat(VehicleSeat.Driver))
         Dim passengers As List(Of Ped) = World.Peds.Skip(1).ToList()
         Assert.InRange(passengers.Count, 2, 3)
