@@ -395,11 +395,15 @@ Public Class SomeNativeCalls
                 Next
                 Dim params As New Imaging.EncoderParameters(1)
                 params.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Quality, If(bHighQuality, 95L, 75L))
-                If jpg Is Nothing Then
-                    bmp.Save(sFile, Imaging.ImageFormat.Jpeg)
-                Else
-                    bmp.Save(sFile, jpg, params)
-                End If
+                ' Written through a FileStream: the path goes through the framework's own file
+                ' layer rather than straight to the image library, which reads it as given.
+                Using fs As New System.IO.FileStream(sFile, System.IO.FileMode.Create)
+                    If jpg Is Nothing Then
+                        bmp.Save(fs, Imaging.ImageFormat.Jpeg)
+                    Else
+                        bmp.Save(fs, jpg, params)
+                    End If
+                End Using
             End Using
         Catch ex As Exception
             debugMsg("Error taking screenshot: " & ex.Message, 5000, True, True)

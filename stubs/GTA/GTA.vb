@@ -397,7 +397,16 @@ Namespace GTA
             ApplyForce(GetOffsetPosition(dir) - Position)
         End Sub
         Public Function isTouching(ByVal other As Entity) As Boolean
-            Return other IsNot Nothing AndAlso Position.DistanceTo(other.Position) < 1.5F
+            If other Is Nothing Then Return False
+            ' A vehicle is touched anywhere along its body (its model's size), not only near its centre.
+            Dim v As Vehicle = If(TryCast(other, Vehicle), TryCast(Me, Vehicle))
+            If v IsNot Nothing Then
+                Dim d As Vector3 = If(v Is other, Position, other.Position) - v.Position
+                Dim f As Vector3 = Helper.HeadingToDirection(v.Heading)
+                Dim size As Vector3 = v.Model.GetDimensions()
+                Return Math.Abs(d.X * f.Y - d.Y * f.X) < size.X / 2 + 0.5F AndAlso Math.Abs(d.X * f.X + d.Y * f.Y) < size.Y / 2 + 0.5F AndAlso Math.Abs(d.Z) < size.Z + 1
+            End If
+            Return Position.DistanceTo(other.Position) < 1.5F
         End Function
         Public Overrides Function ToString() As String
             Return Id & " " & Model.ToString() & " at " & Position.ToString()
@@ -508,6 +517,8 @@ Namespace GTA
         Public SetName, Name As String
         Public Speed As Single = 1
         Public Time As Single
+        ''' <summary>Played over the others (see PedAnimator.Play).</summary>
+        Public Overlay As Boolean
         ''' <summary>How long one play lasts at speed 1, in ms.</summary>
         Public Shared Duration As Single = 1000
     End Class
@@ -518,8 +529,11 @@ Namespace GTA
             ped = p
         End Sub
         Public Sub Play(ByVal animSet As AnimationSet, ByVal name As String, ByVal speed As Single, ByVal flags As AnimationFlags)
-            ped.Anims.RemoveAll(Function(a) True)
-            ped.Anims.Add(New PlayingAnim With {.SetName = animSet.Name, .Name = name})
+            ' An idle (flag Unknown08) plays over what the ped plays without stopping it, so a
+            ' jump or swing goes on under it; any other animation replaces them all.
+            Dim over As Boolean = (flags And AnimationFlags.Unknown08) <> 0
+            ped.Anims.RemoveAll(Function(a) Not over OrElse a.Overlay)
+            ped.Anims.Add(New PlayingAnim With {.SetName = animSet.Name, .Name = name, .Overlay = over})
         End Sub
         Public Function isPlaying(ByVal animSet As AnimationSet, ByVal name As String) As Boolean
             Return ped.FindAnim(animSet.Name, name) IsNot Nothing
@@ -771,6 +785,17 @@ Namespace GTA
         End Operator
     End Class
 
+    ''' <summary>A block of the world: walls from the ground up to a flat roof at Top.</summary>
+    Public Class Building
+        Public X1, Y1, X2, Y2, Top As Single
+        Public Sub New(ByVal x1 As Single, ByVal y1 As Single, ByVal x2 As Single, ByVal y2 As Single, ByVal top As Single)
+            Me.X1 = x1 : Me.Y1 = y1 : Me.X2 = x2 : Me.Y2 = y2 : Me.Top = top
+        End Sub
+        Public Function Covers(ByVal pos As Vector3, ByVal margin As Single) As Boolean
+            Return pos.X >= X1 - margin AndAlso pos.X <= X2 + margin AndAlso pos.Y >= Y1 - margin AndAlso pos.Y <= Y2 + margin
+        End Function
+    End Class
+
     Public Class Blip
         Public ReadOnly Owner As Ped
         Public Scale As Single = 1
@@ -806,6 +831,8 @@ Namespace GTA
         Public Rotation As Vector3
         Public FOV As Single = 45
         Public isActive As Boolean
+        ''' <summary>The ped ATTACH_CAM_TO_PED fixed it to; SET_CAM_ATTACH_OFFSET places it from there.</summary>
+        Public AttachedTo As Ped
         Public Sub New()
         End Sub
         Public Property Heading As Single
@@ -920,6 +947,11 @@ Namespace GTA
         Public Shared ReadOnly Objects As New List(Of [Object])
         Public Shared ReadOnly Blips As New List(Of Blip)
         Public Shared ReadOnly Groups As New List(Of Group)
+        ''' <summary>Blocks with walls to climb and roofs to stand on: one stands north of the start
+        ''' (X -20 to 20, Y 160 to 200, roof at 35; "teleport 0 150" faces its wall).</summary>
+        Public Shared ReadOnly Buildings As New List(Of Building) From {New Building(-20, 160, 20, 200, 35)}
+        ''' <summary>How fast peds on foot fall, units per second each second.</summary>
+        Public Shared Gravity As Single = 9.8F
         Private Shared lastId As Integer
 
         Public Shared Function NextId() As Integer
@@ -940,8 +972,26 @@ Namespace GTA
             all.AddRange(Objects)
             For Each en As Entity In all
                 If en.FreezePosition Then Continue For
+                ' Peds on foot fall (gravity), stand on the ground or a roof, and soon stop there.
+                Dim onFoot As Boolean = TypeOf en Is Ped AndAlso CType(en, Ped).CurrentVehicle Is Nothing
+                If onFoot Then en.Velocity = en.Velocity + Vector3.WorldDown * (Gravity * dt)
+                Dim was As Vector3 = en.Position
                 en.Position = en.Position + en.Velocity * dt
-                If en.Position.Z < GroundZ Then en.Position = New Vector3(en.Position.X, en.Position.Y, GroundZ)
+                ' Walls stop peds: they do not go into a building below its roof.
+                Dim p As Vector3 = en.Position
+                If onFoot AndAlso Buildings.Exists(Function(b) b.Covers(p, 0) AndAlso p.Z < b.Top - 1) Then en.Position = New Vector3(was.X, was.Y, p.Z)
+                Dim floor As Single = If(onFoot, GroundHeight(en.Position), GroundZ)
+                If en.Position.Z < floor Then en.Position = New Vector3(en.Position.X, en.Position.Y, floor)
+                If onFoot AndAlso en.Position.Z <= floor Then
+                    Dim f As Single = Math.Max(0, 1 - 4 * dt)
+                    en.Velocity = New Vector3(en.Velocity.X * f, en.Velocity.Y * f, Math.Max(0, en.Velocity.Z))
+                End If
+            Next
+            ' A ped on foot does not pass through the player: it stops where it bumps into him.
+            Dim pl As Ped = Game.LocalPlayer.Character
+            For Each p As Ped In Peds
+                Dim d As Vector3 = pl.Position - p.Position
+                If p.CurrentVehicle Is Nothing AndAlso New Vector3(d.X, d.Y, 0).Length() < 1 AndAlso p.Velocity.X * d.X + p.Velocity.Y * d.Y > 0 Then p.Velocity = New Vector3(0, 0, p.Velocity.Z)
             Next
             For Each p As Ped In all.OfType(Of Ped)()
                 If p.CurrentVehicle IsNot Nothing Then p.Position = p.CurrentVehicle.Position
@@ -984,10 +1034,23 @@ Namespace GTA
             Return Objects.Where(Function(o) o.Exists() AndAlso o.Model = m).ToArray()
         End Function
         Public Shared Function GetGroundPosition(ByVal pos As Vector3) As Vector3
-            Return New Vector3(pos.X, pos.Y, GroundZ)
+            Return New Vector3(pos.X, pos.Y, GroundHeight(pos))
         End Function
         Public Shared Function GetGroundPosition(ByVal pos As Vector3, ByVal type As GroundType) As Vector3
-            Return New Vector3(pos.X, pos.Y, GroundZ)
+            If type = GroundType.Highest Then pos.Z = Single.MaxValue
+            Return New Vector3(pos.X, pos.Y, GroundHeight(pos))
+        End Function
+        ''' <summary>The ground, or the highest roof under the point that it is on or above (within 1).</summary>
+        Public Shared Function GroundHeight(ByVal pos As Vector3) As Single
+            Dim z As Single = GroundZ
+            For Each b As Building In Buildings
+                If b.Covers(pos, 0) AndAlso pos.Z >= b.Top - 1 AndAlso b.Top > z Then z = b.Top
+            Next
+            Return z
+        End Function
+        ''' <summary>True for a point against (within 0.5 of) or in a building's walls, below its roof.</summary>
+        Public Shared Function AgainstWall(ByVal pos As Vector3) As Boolean
+            Return Buildings.Exists(Function(b) b.Covers(pos, 0.5F) AndAlso pos.Z < b.Top)
         End Function
         ''' <summary>Streets run every 20 units along X and Y; pavements lie 6 units off them.</summary>
         Public Shared Function GetNextPositionOnStreet(ByVal pos As Vector3) As Vector3

@@ -120,7 +120,23 @@ Namespace GTA.Native
                 Case "TASK_CAR_MISSION_COORS_TARGET"
                     CType(Arg(args, 0), Ped).TaskName = "car mission to " & New Vector3(CSng(Arg(args, 2)), CSng(Arg(args, 3)), CSng(Arg(args, 4))).ToString()
                 Case "GET_GROUND_Z_FOR_3D_COORD"
-                    Put(args, 3, World.GroundZ)
+                    Put(args, 3, World.GroundHeight(New Vector3(CSng(Arg(args, 0)), CSng(Arg(args, 1)), CSng(Arg(args, 2)))))
+                Case "ATTACH_OBJECT_TO_PED_PHYSICALLY"
+                    Dim o As [Object] = TryCast(Arg(args, 0), [Object])
+                    If o IsNot Nothing Then o.AttachToPed(CType(Arg(args, 1), Ped), Bone.Root, Vector3.Zero, Vector3.Zero)
+                Case "HAS_OBJECT_COLLIDED_WITH_ANYTHING"
+                    Dim o As [Object] = TryCast(Arg(args, 0), [Object])
+                    ' A wall, or a ped on foot it touches (a web stun shot hitting its target).
+                    Return o IsNot Nothing AndAlso (World.AgainstWall(o.Position) OrElse World.Peds.Exists(Function(p) p.Exists() AndAlso p.CurrentVehicle Is Nothing AndAlso p.isTouching(o)))
+                Case "DAMAGE_CHAR"
+                    Dim p As Ped = TryCast(Arg(args, 0), Ped)
+                    If p IsNot Nothing Then p.Health -= CInt(Arg(args, 1))
+                Case "ARE_ENEMY_PEDS_IN_AREA"
+                    ' Peds hostile to the given one within the radius: flagged enemies, those who
+                    ' hate the player, and those holding a weapon (the runner's armed peds).
+                    Dim c As New Vector3(CSng(Arg(args, 1)), CSng(Arg(args, 2)), CSng(Arg(args, 3)))
+                    Return World.Peds.Exists(Function(p) p.Exists() AndAlso p IsNot Arg(args, 0) AndAlso p.Health > 0 AndAlso p.Position.DistanceTo(c) <= CSng(Arg(args, 4)) AndAlso
+                        (p.Enemy OrElse (p.Relationships.ContainsKey(RelationshipGroup.Player) AndAlso p.Relationships(RelationshipGroup.Player) = Relationship.Hate) OrElse p.Weapons.Current <> Weapon.Unarmed))
                 Case "IS_BUTTON_PRESSED"
                     SyncLock HeldButtons
                         Return HeldButtons.Contains(CInt(Arg(args, 1)))
@@ -173,6 +189,14 @@ Namespace GTA.Native
                     Game.LocalPlayer.Character.Model = If(Models.ContainsKey(hash), Models(hash), New Model(hash))
                 Case "GET_GAME_CAM"
                     Put(args, 0, 1)
+                Case "ATTACH_CAM_TO_PED"
+                    CType(Arg(args, 0), Camera).AttachedTo = TryCast(Arg(args, 1), Ped)
+                Case "UNATTACH_CAM"
+                    CType(Arg(args, 0), Camera).AttachedTo = Nothing
+                Case "SET_CAM_ATTACH_OFFSET"
+                    ' The offset is along the world's axes (SET_CAM_ATTACH_OFFSET_IS_RELATIVE 0).
+                    Dim c As Camera = CType(Arg(args, 0), Camera)
+                    If c.AttachedTo IsNot Nothing Then c.Position = c.AttachedTo.Position + New Vector3(CSng(Arg(args, 1)), CSng(Arg(args, 2)), CSng(Arg(args, 3)))
                 Case "GET_CAM_POS"
                     Dim c As Camera = Game.CurrentCamera
                     Put(args, 1, c.Position.X)

@@ -103,7 +103,12 @@ Module Runner
                     Dim k As Keys = ParseKey(w(1))
                     Game.HeldKeys.Add(k)
                     ForEachScript(Sub(s) s.DoKeyDown(k))
-                    Frame()
+                    ' Held until every script has ticked once with the key down.
+                    Dim until As Date = Now.AddMilliseconds(Script.Scripts.Max(Function(s) s.Interval) + FrameMs)
+                    Do
+                        Threading.Thread.Sleep(FrameMs)
+                        Frame()
+                    Loop While Now < until
                     Game.HeldKeys.Remove(k)
                     ForEachScript(Sub(s) s.DoKeyUp(k))
                 Case "hold"
@@ -119,6 +124,8 @@ Module Runner
                     Native.Function.JustPressedButtons.Add(CInt(w(1)))
                 Case "unbutton"
                     Native.Function.HeldButtons.Remove(CInt(w(1)))
+                    ' A press no script read while the button was down is over too.
+                    Native.Function.JustPressedButtons.Remove(CInt(w(1)))
                 Case "stick"
                     Native.Function.Sticks = w.Skip(1).Select(Function(x) CInt(x)).ToArray()
                 Case "mouse"
