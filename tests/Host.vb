@@ -20,10 +20,25 @@ Public Module Host
         Native.Function.Calls.Clear()
         Game.HeldKeys.Clear()
         Game.ScriptCamera = Nothing
+        Game.GameCamera.Rotation = Vector3.Zero
+        Game.TimeScale = 1
+        Game.LocalPlayer.CanControlCharacter = True
+        Native.Function.HeldButtons.Clear()
+        Native.Function.JustPressedButtons.Clear()
+        Native.Function.Sticks = {0, 0, 0, 0}
+        Native.Function.MouseWheel = 0
         Dim p As Ped = Game.LocalPlayer.Character
         p.Position = New Vector3(0, 0, World.GroundZ)
         p.Velocity = Vector3.Zero
+        p.Rotation = Vector3.Zero
+        p.FreezePosition = False
+        p.isRagdoll = False
         p.Anims.Clear()
+        p.Weapons.Current = Weapon.Unarmed
+        p.Model = New Model("player")
+        p.MaxHealth = 200
+        p.Health = 200
+        p.Armor = 0
         Dim dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "game" & Guid.NewGuid().ToString("N"))
         Dim src As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "game")
         For Each f As String In IO.Directory.GetFiles(src, "*", IO.SearchOption.AllDirectories)
@@ -33,6 +48,30 @@ Public Module Host
         Next
         IO.Directory.CreateDirectory(dir)
         Environment.CurrentDirectory = dir
+    End Sub
+
+    ''' <summary>Starts Spiderman as the runner does, its mod menu answering "add" (onAdd sees each request).</summary>
+    Public Function StartSpiderman(Optional ByVal onAdd As Action(Of Object()) = Nothing) As Spiderman
+        Script.OtherScript = Sub(sender, guid, command, args)
+                                 If onAdd IsNot Nothing Then onAdd(args)
+                                 sender.Commands("modMenuAdded")(Nothing, New ObjectCollection(Nothing))
+                             End Sub
+        Try
+            Dim s As New Spiderman()
+            ' Shared, so a test that slowed time would slow the next one.
+            SetField(s, "currentTimeScale", 1.0)
+            Return s
+        Finally
+            Script.OtherScript = Nothing
+        End Try
+    End Function
+
+    ''' <summary>Keys pressed and let go, as the host raises them.</summary>
+    Public Sub Press(ByVal s As Script, ByVal ParamArray ks() As Windows.Forms.Keys)
+        For Each k As Windows.Forms.Keys In ks
+            s.DoKeyDown(k)
+            s.DoKeyUp(k)
+        Next
     End Sub
 
     Public Function Field(ByVal o As Object, ByVal name As String) As Object

@@ -8,21 +8,7 @@ Public Class SpidermanFightTests
     ''' <summary>A fresh world, the player at the origin facing north, the script started with powers on.</summary>
     Private Function Start() As Spiderman
         Host.Reset()
-        Native.Function.HeldButtons.Clear()
-        Native.Function.Sticks = {0, 0, 0, 0}
-        Dim p As Ped = Game.LocalPlayer.Character
-        p.Rotation = Vector3.Zero
-        p.FreezePosition = False
-        p.Weapons.Current = Weapon.Unarmed
-        Game.GameCamera.Rotation = Vector3.Zero
-        Script.OtherScript = Sub(sender, guid, command, args) sender.Commands("modMenuAdded")(Nothing, New ObjectCollection(Nothing))
-        Dim s As Spiderman
-        Try
-            s = New Spiderman()
-        Finally
-            Script.OtherScript = Nothing
-        End Try
-        SetField(s, "currentTimeScale", 1.0)
+        Dim s As Spiderman = StartSpiderman()
         Run(s, "togglePowers", False)
         Return s
     End Function

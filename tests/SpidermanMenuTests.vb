@@ -11,31 +11,9 @@ Public Class SpidermanMenuTests
     ''' <summary>A fresh world and player; the runner's mod menu answers "add" while the script starts.</summary>
     Private Function Start(Optional ByVal prepare As Action = Nothing) As Spiderman
         Host.Reset()
-        Native.Function.HeldButtons.Clear()
-        Native.Function.JustPressedButtons.Clear()
-        Dim p As Ped = Game.LocalPlayer.Character
-        p.Model = New Model("player")
-        p.MaxHealth = 200
-        p.Health = 200
-        p.Armor = 0
         If prepare IsNot Nothing Then prepare()
-        Script.OtherScript = Sub(sender, guid, command, args)
-                                 addRequests.Add(args)
-                                 sender.Commands("modMenuAdded")(Nothing, New ObjectCollection(Nothing))
-                             End Sub
-        Try
-            Return New Spiderman()
-        Finally
-            Script.OtherScript = Nothing
-        End Try
+        Return StartSpiderman(AddressOf addRequests.Add)
     End Function
-
-    Private Sub Press(ByVal s As Spiderman, ByVal ParamArray ks() As Keys)
-        For Each k As Keys In ks
-            s.DoKeyDown(k)
-            s.DoKeyUp(k)
-        Next
-    End Sub
 
     Private Function Setting(ByVal key As String) As String
         Return New CustomIniFile(Ini).ReadINI(key, "general")
@@ -69,15 +47,11 @@ Public Class SpidermanMenuTests
     <Fact>
     Public Sub StartTurnsThePowersOnInTheInitialSuitWhenTheSettingsSaySo()
         Dim s As Spiderman = Start(Sub() IO.File.WriteAllText(Ini, "[general]" & vbLf & "bStartWithPowersOn=1" & vbLf & "initial_suit=spidey_black" & vbLf))
-        Try
-            Assert.True(Field(s, "bPowersOn"))
-            Assert.Equal("spidey_black", Game.LocalPlayer.Model.Name)
-            Assert.Equal(500, Game.LocalPlayer.Character.Health)
-            Assert.Equal(100, Game.LocalPlayer.Character.Armor)
-            Assert.Equal("True", CType(Field(s, "mMenu"), Menuz).findItem("modon").descriptionAdd)
-        Finally
-            Game.LocalPlayer.Model = New Model("player")
-        End Try
+        Assert.True(Field(s, "bPowersOn"))
+        Assert.Equal("spidey_black", Game.LocalPlayer.Model.Name)
+        Assert.Equal(500, Game.LocalPlayer.Character.Health)
+        Assert.Equal(100, Game.LocalPlayer.Character.Armor)
+        Assert.Equal("True", CType(Field(s, "mMenu"), Menuz).findItem("modon").descriptionAdd)
     End Sub
 
     <Fact>
@@ -147,31 +121,27 @@ Public Class SpidermanMenuTests
                                        IO.File.WriteAllText(Suits & "/suit_noname.ini", "[suit]" & vbLf & "model=spidey_red" & vbLf)
                                        IO.File.WriteAllText(Suits & "/other.ini", "[suit]" & vbLf & "name=Other" & vbLf & "model=spidey_other" & vbLf)
                                    End Sub)
-        Try
-            s.DoConsoleCommand("spiderman")
-            Press(s, Keys.Down, Keys.Down, Keys.Enter)
-            Dim page As String = Screen(s)
-            Assert.Contains("Black", page)
-            Assert.Contains("Classic", page)
-            Assert.DoesNotContain("Other", page)
-            Assert.DoesNotContain("sample", page)
-            Assert.Equal(3, CType(Field(s, "mSuits"), Menuz).count())
-            While Not Screen(s).Contains("> Classic")
-                Press(s, Keys.Down)
-            End While
-            Press(s, Keys.Enter)
-            Assert.Equal("spidey_classic", Game.LocalPlayer.Model.Name)
-            Press(s, Keys.Z)
-            Assert.Equal("spidey_classic", Setting("initial_suit"))
-            ' Close returns to the main menu.
-            While Not Screen(s).Contains("> Close")
-                Press(s, Keys.Down)
-            End While
-            Press(s, Keys.Enter)
-            Assert.Contains("Spiderman IV|", Screen(s))
-        Finally
-            Game.LocalPlayer.Model = New Model("player")
-        End Try
+        s.DoConsoleCommand("spiderman")
+        Press(s, Keys.Down, Keys.Down, Keys.Enter)
+        Dim page As String = Screen(s)
+        Assert.Contains("Black", page)
+        Assert.Contains("Classic", page)
+        Assert.DoesNotContain("Other", page)
+        Assert.DoesNotContain("sample", page)
+        Assert.Equal(3, CType(Field(s, "mSuits"), Menuz).count())
+        While Not Screen(s).Contains("> Classic")
+            Press(s, Keys.Down)
+        End While
+        Press(s, Keys.Enter)
+        Assert.Equal("spidey_classic", Game.LocalPlayer.Model.Name)
+        Press(s, Keys.Z)
+        Assert.Equal("spidey_classic", Setting("initial_suit"))
+        ' Close returns to the main menu.
+        While Not Screen(s).Contains("> Close")
+            Press(s, Keys.Down)
+        End While
+        Press(s, Keys.Enter)
+        Assert.Contains("Spiderman IV|", Screen(s))
     End Sub
 
     <Fact>

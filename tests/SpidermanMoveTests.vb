@@ -8,22 +8,9 @@ Public Class SpidermanMoveTests
     ''' <summary>A fresh world, the player standing at pos facing north, the script started with powers on.</summary>
     Private Function Start(ByVal pos As Vector3) As Spiderman
         Host.Reset()
-        Native.Function.HeldButtons.Clear()
-        Native.Function.Sticks = {0, 0, 0, 0}
-        Dim p As Ped = Game.LocalPlayer.Character
-        p.Rotation = Vector3.Zero
-        p.FreezePosition = False
-        p.isRagdoll = False
-        Script.OtherScript = Sub(sender, guid, command, args) sender.Commands("modMenuAdded")(Nothing, New ObjectCollection(Nothing))
-        Dim s As Spiderman
-        Try
-            s = New Spiderman()
-        Finally
-            Script.OtherScript = Nothing
-        End Try
-        SetField(s, "currentTimeScale", 1.0)
+        Dim s As Spiderman = StartSpiderman()
         Run(s, "togglePowers", False)
-        p.Position = pos
+        Game.LocalPlayer.Character.Position = pos
         Return s
     End Function
 

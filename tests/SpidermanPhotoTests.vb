@@ -9,33 +9,12 @@ Public Class SpidermanPhotoTests
     ''' <summary>A fresh world, player and pad; the mod menu answers "add"; the powers are put on from the menu.</summary>
     Private Function Start() As Spiderman
         Host.Reset()
-        Native.Function.HeldButtons.Clear()
-        Native.Function.JustPressedButtons.Clear()
-        Native.Function.Sticks = {0, 0, 0, 0}
-        Native.Function.MouseWheel = 0
-        Game.TimeScale = 1
-        Game.LocalPlayer.CanControlCharacter = True
-        Game.LocalPlayer.Character.Rotation = Vector3.Zero
-        Script.OtherScript = Sub(sender, guid, command, args) sender.Commands("modMenuAdded")(Nothing, New ObjectCollection(Nothing))
-        Dim s As Spiderman
-        Try
-            s = New Spiderman()
-        Finally
-            Script.OtherScript = Nothing
-        End Try
-        SetField(s, "currentTimeScale", 1.0)
+        Dim s As Spiderman = StartSpiderman()
         s.DoConsoleCommand("spiderman")
         Press(s, Keys.Return)
         Spiderman.msg("", 0)
         Return s
     End Function
-
-    Private Sub Press(ByVal s As Spiderman, ByVal ParamArray ks() As Keys)
-        For Each k As Keys In ks
-            s.DoKeyDown(k)
-            s.DoKeyUp(k)
-        Next
-    End Sub
 
     ''' <summary>A polled key held for one tick, then let go for one tick.</summary>
     Private Sub Hold(ByVal s As Spiderman, ByVal k As Keys)
