@@ -57,6 +57,20 @@ Public Class SpidermanFightTests
     End Sub
 
     <Fact>
+    Public Sub PunchAtATargetFiveAwayLeapsToItAndHits()
+        Dim s As Spiderman = Start()
+        Dim victim As Ped = Thief(0, 5)
+        Assert.True(Targets(s, Function() Field(s, "targetPed") Is victim))
+        ' The 100 ms timer has just run, so the key is left to the punch rather than a web pull.
+        SetField(s, "timer100Ms", Now)
+        Game.HeldKeys.Add(Keys.R)
+        s.DoTick()
+        Game.HeldKeys.Remove(Keys.R)
+        Assert.InRange(victim.Health, 200 - 53, 200 - 5)
+        Assert.InRange(Game.LocalPlayer.Character.Position.DistanceTo(victim.Position), 0.5, 2)
+    End Sub
+
+    <Fact>
     Public Sub DisarmKeyAtAnArmedTargetWebsItsGunAway()
         Dim s As Spiderman = Start()
         Dim gunman As Ped = Thief(0, 8)

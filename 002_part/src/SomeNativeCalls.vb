@@ -379,15 +379,15 @@ Public Class SomeNativeCalls
     End Sub
 
     ''' <summary>
-    ''' Saves the screen as a JPEG to sFile. The stand-in has no screen to copy, so this is a
-    ''' blank bitmap of the game resolution. bHighQuality saves at quality 95 instead of 75.
+    ''' Saves the screen, at the game resolution, as a JPEG to sFile. bHighQuality saves at
+    ''' quality 95 instead of 75.
     ''' </summary>
     Public Shared Sub TakeScreenShot(ByVal bHighQuality As Boolean, ByVal sFile As String)
         Try
             Dim res As Size = Game.Resolution
             Using bmp As New Bitmap(res.Width, res.Height)
                 Using gr As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
-                    gr.Clear(Color.Black)
+                    gr.CopyFromScreen(0, 0, 0, 0, res)
                 End Using
                 Dim jpg As Imaging.ImageCodecInfo = Nothing
                 For Each codec As Imaging.ImageCodecInfo In Imaging.ImageCodecInfo.GetImageEncoders()

@@ -987,11 +987,13 @@ Namespace GTA
                     en.Velocity = New Vector3(en.Velocity.X * f, en.Velocity.Y * f, Math.Max(0, en.Velocity.Z))
                 End If
             Next
-            ' A ped on foot does not pass through the player: it stops where it bumps into him.
+            ' A ped on foot and the player on foot do not pass through each other: the one moving
+            ' towards the other stops where he bumps into him.
             Dim pl As Ped = Game.LocalPlayer.Character
             For Each p As Ped In Peds
                 Dim d As Vector3 = pl.Position - p.Position
                 If p.CurrentVehicle Is Nothing AndAlso New Vector3(d.X, d.Y, 0).Length() < 1 AndAlso p.Velocity.X * d.X + p.Velocity.Y * d.Y > 0 Then p.Velocity = New Vector3(0, 0, p.Velocity.Z)
+                If p.CurrentVehicle Is Nothing AndAlso pl.CurrentVehicle Is Nothing AndAlso New Vector3(d.X, d.Y, 0).Length() < 1 AndAlso pl.Velocity.X * d.X + pl.Velocity.Y * d.Y < 0 Then pl.Velocity = New Vector3(0, 0, pl.Velocity.Z)
             Next
             For Each p As Ped In all.OfType(Of Ped)()
                 If p.CurrentVehicle IsNot Nothing Then p.Position = p.CurrentVehicle.Position

@@ -143,7 +143,7 @@ Module Runner
                         Frame()
                     End While
                 Case "ped"
-                    Dim p As Ped = World.CreatePed("m_y_thief", player.Position.Around(If(w.Length > 2, CSng(w(2)), 6)))
+                    Dim p As Ped = World.CreatePed("m_y_thief", player.Position.Around(If(IsNumeric(w(w.Length - 1)), CSng(w(w.Length - 1)), 6)))
                     If w.Length > 1 AndAlso w(1) = "armed" Then p.Weapons.Uzi.Ammo = 100 : p.Weapons.Uzi.Select()
                     Console.WriteLine("placed: ped #" & p.Id)
                 Case "vehicle"
