@@ -49,6 +49,20 @@ Public Class RandomCrimesTests
     End Sub
 
     <Fact>
+    Public Sub CrimeOneLeavesCarsWithADriverToThem()
+        Dim rc As RandomCrimes = Start()
+        Dim drivers As New List(Of Ped)
+        For a As Integer = 0 To 15
+            Dim car As Vehicle = World.CreateVehicle("admiral", Helper.HeadingToDirection(a * 22.5F) * 50 + Vector3.WorldUp * World.GroundZ)
+            drivers.Add(World.CreatePed("m_y_thief", car.Position))
+            drivers.Last().Task.WarpIntoVehicle(car, VehicleSeat.Driver)
+        Next
+        Run(rc, "createRandomCrime1")
+        Assert.All(drivers, Sub(d) Assert.Same(d, d.CurrentVehicle.GetPedOnSeat(VehicleSeat.Driver)))
+        Assert.Equal("patriot", World.Peds(16).CurrentVehicle.Model.Name)
+    End Sub
+
+    <Fact>
     Public Sub CrimeOneMakesAPatriotWhenNoCarIsNear()
         Dim rc As RandomCrimes = Start()
         Run(rc, "createRandomCrime1")
@@ -138,7 +152,10 @@ Public Class RandomCrimesTests
         Threading.Thread.Sleep(600)
         rc.DoTick()
         Assert.Empty(NativesCalled("TASK_CAR_MISSION_COORS_TARGET"))
-        Assert.Equal(1, World.Peds.Where(Function(p) p.TaskName.StartsWith("drive to")).Count())
+        ' Every rider, not only the first, in the same tick.
+        Dim riders As List(Of Ped) = Field(rc, "criminalDriversList")
+        Assert.InRange(riders.Count, 2, 3)
+        Assert.All(riders, Sub(p) Assert.StartsWith("drive to", p.TaskName))
     End Sub
 
     <Fact>

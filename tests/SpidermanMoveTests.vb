@@ -44,6 +44,22 @@ Public Class SpidermanMoveTests
     End Sub
 
     <Fact>
+    Public Sub WebSwingLooksPastALowLedgeOnTheLeftForTheRoofBeyond()
+        Dim ledge As New Building(-30, 5, -1, 15, World.GroundZ + 2)
+        Dim block As New Building(-30, 40, 30, 60, 35)
+        World.Buildings.Add(ledge)
+        World.Buildings.Add(block)
+        Try
+            Dim s As Spiderman = Start(New Vector3(0, 0, World.GroundZ))
+            Game.HeldKeys.Add(Keys.X)
+            Assert.True(TickUntil(s, 40, Function() Field(s, "bWebSwingInProcess")))
+        Finally
+            World.Buildings.Remove(ledge)
+            World.Buildings.Remove(block)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TouchingAWallInTheAirHoldsOnCrawlsUpWithForwardAndVaultsOverTheTop()
         Dim s As Spiderman = Start(New Vector3(0, 159.8F, 31))
         Dim p As Ped = Game.LocalPlayer.Character

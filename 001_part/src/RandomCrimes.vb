@@ -238,11 +238,11 @@ Public Class RandomCrimes : Inherits Script
                 'find a valid car AROUND XXX
                 Dim pm1 As Double = TRandom.NextDouble()
                 Dim bCarSeatedAround As Boolean = False
-                ' Takes the first existing vehicle within 50 units, whatever its type or occupant.
+                ' Takes the first existing vehicle within 50 units with no driver, whatever its type.
                 Dim vcars() As GTA.Vehicle = World.GetVehicles(ped1.Position, 50.0F)
                 For indx = 0 To vcars.Length - 1
                     Dim car As GTA.Vehicle = vcars(indx)
-                    If Exists(car) Then
+                    If Exists(car) AndAlso Not Exists(car.GetPedOnSeat(GTA.VehicleSeat.Driver)) Then
                         ped1.Task.WarpIntoVehicle(car, GTA.VehicleSeat.Driver)
                         Dim ts As Date = Now
                         ' Polls every 10 ms for at most 500 ms until the warp completes.
@@ -265,6 +265,8 @@ Public Class RandomCrimes : Inherits Script
                         While Not ped1.isSittingInVehicle(newCar) AndAlso Now.Subtract(ts).TotalMilliseconds <= 500
                             Wait(10)
                         End While
+                        ' A warp that timed out leaves the new vehicle unused, so it is released.
+                        If Not ped1.isSittingInVehicle(newCar) Then myNative.NoLongerNeededSafely(newCar)
                     Else
                         ' The ped is released and moved near the world origin, so the TEnemy
                         ' distance check (over 200 units) and crimeTick clean it up later.
@@ -411,6 +413,7 @@ Public Class RandomCrimes : Inherits Script
                             While Not ped1.isSittingInVehicle(newCar) AndAlso Now.Subtract(ts).TotalMilliseconds <= 500
                                 Wait(10)
                             End While
+                            If Not ped1.isSittingInVehicle(newCar) Then myNative.NoLongerNeededSafely(newCar)
                         Else
                             ped1.NoLongerNeeded()
                             ped1.Position = GTA.Vector3.Zero.Around(10.0F)
@@ -480,6 +483,7 @@ Public Class RandomCrimes : Inherits Script
         'safety
         If xpoint.DistanceTo2D(Player.Character.Position) > 180.0F Then Return
         Dim indx1, groupval As Short
+        Dim g As GTA.Group = Nothing
         ' Next(7, 13) gives 7 to 12 gang members on foot.
         For indx1 = 1 To TRandom.Next(7, 13)
             Try
@@ -488,7 +492,6 @@ Public Class RandomCrimes : Inherits Script
                 xpoint = xpoint.Around(2.0F)
                 World.TriggerCollisionsAt(xpoint)
                 Dim ped As GTA.Ped = Nothing
-                Dim g As GTA.Group = Nothing
                 ped = GTA.World.CreatePed(pickACriminalModel, xpoint)
 
                 If Exists(ped) Then
@@ -677,6 +680,9 @@ Public Class RandomCrimes : Inherits Script
             Next
             'recheck if still alive, then and only then give new command
 
+            ' The timer is shared by all drivers and read once here, so every driver is retasked
+            ' at most once per 500 ms.
+            Dim bRetask As Boolean = Now.Subtract(crimeTimerRetask).TotalMilliseconds > 500
             For Each ped As GTA.Ped In criminalDriversList
                 If Exists(ped) Then
                     If ped.Health < 0 Then
@@ -685,9 +691,7 @@ Public Class RandomCrimes : Inherits Script
                         ped = Nothing
                         Continue For
                     End If
-                    ' The timer is shared by all drivers. The first driver that gets through
-                    ' resets it, so at most one driver is retasked per 500 ms.
-                    If Now.Subtract(crimeTimerRetask).TotalMilliseconds > 500 Then
+                    If bRetask Then
                         crimeTimerRetask = Now
                         ' Drivers start within 20 units of crimeDestinationPos, because the spawn
                         ' code sets it to the vehicle position. That makes the first retask pick a

@@ -113,9 +113,9 @@ Partial Public Class Spiderman
                                     collPed.ApplyForce(shootDir * 0.5, Vector3.RelativeTop)
                                     ' Damage is a random value from 25 up to 50.
                                     GTA.Native.Function.Call("damage_char", collPed, TRandom.Next(25, 50), 2)
-                                    ' A ped pushed below zero health gets a longer ragdoll and the
-                                    ' full, unscaled push.
-                                    If collPed.Health < 0 Then
+                                    ' A ped pushed to zero health or below gets a longer ragdoll
+                                    ' and the full, unscaled push.
+                                    If collPed.Health <= 0 Then
                                         collPed.PreventRagdoll = False
                                         collPed.Euphoria.BeingShot.Start(5000)
                                         collPed.Velocity = Vector3.Zero
@@ -159,8 +159,11 @@ Partial Public Class Spiderman
                         If enemyList(i).p = e Then
                             existing = True
                             ' An armed-only call leaves an existing entry alone; a plain call
-                            ' replaces it with an enemy entry.
-                            If Not bArmedOnly Then enemyList.RemoveAt(i)
+                            ' replaces it with an enemy entry, and its blip with a new one.
+                            If Not bArmedOnly Then
+                                Try : enemyList(i).b.Delete() : Catch : End Try
+                                enemyList.RemoveAt(i)
+                            End If
                             Exit For
                         End If
                     Next

@@ -103,16 +103,16 @@ Partial Public Class Spiderman
             If Game.isKeyPressed(Keys.Delete) Then
                 Dim timeOut As Short = CShort(3 - (Now.Subtract(timeDeletingPhoto).TotalSeconds))
                 If timeOut <= 0 Then
+                    ' The index is read before removal, so the next photo moves into this slot. If
+                    ' the last photo was deleted, idx is past the end and no photo stays on screen.
+                    ' If the photo is not deleted, it stays on screen.
+                    idx = photos.IndexOf(actualPhotoOnScreen)
                     Try
                         System.IO.File.Delete(actualPhotoOnScreen.filename)
                         SomeNativeCalls.waitEx(250)
                         If Not System.IO.File.Exists(actualPhotoOnScreen.filename) Then
                             msg("Photo deleted.", 3000)
                             Dim ph As TPhoto = actualPhotoOnScreen
-                            ' The index is read before removal, so the next photo moves into this
-                            ' slot. If the last photo was deleted, idx is past the end and no
-                            ' photo stays on screen.
-                            idx = photos.IndexOf(actualPhotoOnScreen)
                             actualPhotoOnScreen = Nothing
                             photos.Remove(ph)
                         Else
@@ -177,10 +177,9 @@ Partial Public Class Spiderman
                     End If
                 End If
                 If Not bNotFound Then
-                    ' Because of the same precedence, the unarmed check applies only to the
-                    ' controller button. The Disarm key fires whether or not the target holds a
+                    ' The Disarm key and the controller button fire only at a target that holds a
                     ' weapon.
-                    If Game.isKeyPressed(hkDisarm) OrElse myControl.isButtonDown(xhkDisarm, 0) AndAlso targetPed.Weapons.Current <> Weapon.Unarmed Then
+                    If (Game.isKeyPressed(hkDisarm) OrElse myControl.isButtonDown(xhkDisarm, 0)) AndAlso targetPed.Weapons.Current <> Weapon.Unarmed Then
                         webshootTick(False, False, True)
                     ElseIf targetPed.Position.DistanceTo(Player.Character.Position) <= 6.5 OrElse bVehicleIsBike Then
                         If Game.isKeyPressed(hkPunchAttack) OrElse myControl.isButtonDown(xhkPunchAttack, 0) Then
@@ -372,8 +371,8 @@ Partial Public Class Spiderman
     Private Function getGroundPosAux(ByVal pos As Vector3) As Vector3
         Dim grndPos As Vector3 = SomeNativeCalls.getGroundPos(pos, False)
         ' A ground Z of 0 is taken as no ground found. The probe is raised by one WorldUp step and
-        ' tried again.
-        Do While (grndPos.Z = 0)
+        ' tried again, up to the height that getGroundPos looks down from the sky.
+        Do While (grndPos.Z = 0) AndAlso pos.Z < 1000
             pos += Vector3.WorldUp
             grndPos = SomeNativeCalls.getGroundPos(pos, False)
         Loop

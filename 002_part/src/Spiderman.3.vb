@@ -296,8 +296,6 @@ Partial Public Class Spiderman
                         If roofPos.Z - Player.Character.Position.Z > maxHeight Then
                             maxHeight = roofPos.Z - Player.Character.Position.Z
                             maxHeightPos = roofPos
-                            buildingRoofPos = roofPos
-                            Exit Sub
                         End If
                     Next
                     If maxHeight > 5 Then buildingRoofPos = maxHeightPos : Exit For

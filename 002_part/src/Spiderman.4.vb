@@ -553,10 +553,10 @@ Partial Public Class Spiderman
         ' Duplicates are rejected, so the loop ends only once every entry has been drawn, and the
         ' result holds each animation exactly once in random order.
         While (afterSwingAnimsRandomList.Count < afterSwingAnims.Count)
-            Dim randomValue As Double = TRandom.Next(0, 101)
-            ' Next(0, 101) gives 0 to 100. With five entries, 0–19 gives -1 (clamped to 0 below),
-            ' 20–39 gives 0, 40–59 gives 1, 60–79 gives 2, 80–99 gives 3, and only 100 gives 4.
-            Dim randomEntry As Short = CShort(Math.Floor(randomValue * afterSwingAnims.Count / 100) - 1)     '- 1 because First Index in List is 0
+            Dim randomValue As Double = TRandom.Next(0, 100)
+            ' Next(0, 100) gives 0 to 99. With five entries, 0–19 gives 0, 20–39 gives 1, 40–59
+            ' gives 2, 60–79 gives 3 and 80–99 gives 4.
+            Dim randomEntry As Short = CShort(Math.Floor(randomValue * afterSwingAnims.Count / 100))
             If randomEntry < 0 Then
                 randomEntry = 0
             End If

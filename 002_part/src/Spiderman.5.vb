@@ -485,6 +485,9 @@ Partial Public Class Spiderman
         ' Besides reaching the radius, the pull also ends on overshoot or on touching the vehicle.
         ' It ends too after 3000 ms, scaled by time scale, once slower than 10 or under 2 from the
         ' ground.
+        ' The launch direction: the player has overshot once the point beyond the target along it
+        ' is nearer than the target.
+        Dim tmpTargetDir As Vector3 = Vector3.Normalize(webTargetRight - Player.Character.Position)
         Do While Player.Character.Position.DistanceTo(webTargetRight) > applyForceDistance
             Wait(10)
             camTick(0, True)
@@ -503,7 +506,6 @@ Partial Public Class Spiderman
             applyForceToPlayer(Vector3.Normalize(webTargetRight - Player.Character.Position) * 10.0 * applyForceSpeed, Vector3.Zero, False)
             getGroundDistTick()
 
-            Dim tmpTargetDir As Vector3 = Vector3.Normalize(webTargetRight - Player.Character.Position)
             If Player.Character.Position.DistanceTo(webTargetRight) > Player.Character.Position.DistanceTo(webTargetRight + tmpTargetDir) Then
                 Exit Do
             End If

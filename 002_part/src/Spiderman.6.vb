@@ -605,7 +605,7 @@ Partial Public Class Spiderman
 
                         SomeNativeCalls.playSoundFromVehicle("random_main_metal_collisions", veh, -1)
 
-                        hitPos = veh.Position - Player.Character.Position
+                        Dim vehHitDir As Vector3 = veh.Position - Player.Character.Position
 
                         ' Peds within 5 units count as occupants only if they are actually in this
                         ' vehicle.

@@ -57,7 +57,7 @@ Partial Public Class Spiderman
             GTA.Native.Function.Call("SET_CHAR_WILL_MOVE_WHEN_INJURED", p, False)
             GTA.Native.Function.Call("damage_char", p, damage, 2)
             ' Health is read after damage_char, so this tests the post-hit value.
-            If p.Health < 0 Then
+            If p.Health <= 0 Then
                 p.PreventRagdoll = False
 
                 ' Velocity is zeroed and after a 10 ms wait replaced by a push along the player's

@@ -404,9 +404,9 @@ Partial Public Class Spiderman
                 Wait(50)
             End If
             If System.IO.Directory.Exists(outputPath) Then
-                ' The name has one-second resolution and no zero padding, so two shots in the same
-                ' second get the same name.
-                outputPath &= "photo_" & Now.Day & "." & Now.Month & "." & Now.Year & "-" & Now.Hour & "." & Now.Minute & "." & Now.Second & ".jpg"
+                ' The name has millisecond resolution and no zero padding, so two shots in the same
+                ' second get different names.
+                outputPath &= "photo_" & Now.Day & "." & Now.Month & "." & Now.Year & "-" & Now.Hour & "." & Now.Minute & "." & Now.Second & "." & Now.Millisecond & ".jpg"
                 photoFileName = outputPath
                 Me.bTakeAPhotoInProcess = True
                 Me.timeWaitTakeAPhoto = Now

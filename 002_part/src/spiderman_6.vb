@@ -492,9 +492,9 @@ Partial Public Class Spiderman
 
                 Dim v As Vector3 = Game.CurrentCamera.Direction * 2
 
-                If Exists(targetPed) Then
+                If Exists(targetPed) AndAlso Exists(vehToThrow) Then
                     v = Vector3.Normalize(targetPed.Position - vehToThrow.Position) * 2
-                ElseIf Exists(targetVeh) Then
+                ElseIf Exists(targetVeh) AndAlso Exists(vehToThrow) Then
                     v = Vector3.Normalize(targetVeh.Position - vehToThrow.Position) * 2
                 End If
 
