@@ -4,8 +4,6 @@ Imports System.Windows.Forms
 Partial Public Class Spiderman
     Inherits Script
 
-    'combat vars
-
     ''' <summary>
     ''' Runs one complete attack: combo stage, target choice, approach, animation, and hits. It
     ''' blocks with Wait() until the animation ends or is cancelled.

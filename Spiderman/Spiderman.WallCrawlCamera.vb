@@ -7,8 +7,6 @@ Imports System.Windows.Forms
 Partial Public Class Spiderman
     Inherits Script
 
-    'keyboard control vars
-
     Private Sub wallCrawlTick()
         If isTouchingVehicle OrElse Not helicopterHangOnStartup Then Exit Sub
         ' The probe is created on one tick and configured on the next; the startup flag is set
