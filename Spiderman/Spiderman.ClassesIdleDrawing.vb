@@ -332,7 +332,7 @@ Partial Public Class Spiderman
 
             Dim headRotoSpeed As Int16 = 45
             ' On a controller the turn offset follows stick X, e.g. 100 gives 35 degrees.
-            If myControl.usingController() Then headRotoSpeed = CShort(Math.Abs(myControl.leftSitck.X) * 0.35)
+            If myControl.usingController() Then headRotoSpeed = CShort(Math.Abs(myControl.leftStick.X) * 0.35)
             Dim playerHeading As Double
             ' While the photo key is down the player's own heading is the base instead of the
             ' camera's.

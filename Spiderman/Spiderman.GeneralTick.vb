@@ -27,7 +27,7 @@ Partial Public Class Spiderman
         bMoveLeft = myNative.isGameKeyDown(GameKey.MoveLeft)
         bMoveRight = myNative.isGameKeyDown(GameKey.MoveRight)
         ' A left-stick Y of -100 or lower also counts as sprinting.
-        bSprint = GTA.Game.isGameKeyPressed(GameKey.Sprint) OrElse myControl.leftSitck.Y <= -100
+        bSprint = GTA.Game.isGameKeyPressed(GameKey.Sprint) OrElse myControl.leftStick.Y <= -100
         bCrouched = myNative.isGameKeyDown(GameKey.Crouch)
         bJumpToSpotDown = GTA.Game.isKeyPressed(hkJumpToSpot) Or myControl.isButtonDown(xhkJumpToSpot, 0)
 
@@ -339,18 +339,18 @@ Partial Public Class Spiderman
     End Sub
 
     Public Shared Sub playWebSound()
-        If webSoundsRanomList.Count = 0 Then
+        If webSoundsRandomList.Count = 0 Then
             ' Same scheme as the spider-sense queue, with 5 distinct web sounds, so webSounds
             ' needs at least 5 distinct entries.
-            While webSoundsRanomList.Count < 5
+            While webSoundsRandomList.Count < 5
                 Dim tmpi As Int16 = CType(TRandom.Next(0, webSounds.Count), Int16)
 
-                If Not webSoundsRanomList.Contains(webSounds(tmpi)) Then webSoundsRanomList.Add(webSounds(tmpi))
+                If Not webSoundsRandomList.Contains(webSounds(tmpi)) Then webSoundsRandomList.Add(webSounds(tmpi))
             End While
         End If
 
-        webSoundsRanomList(0).play(True)
-        webSoundsRanomList.RemoveAt(0)
+        webSoundsRandomList(0).play(True)
+        webSoundsRandomList.RemoveAt(0)
     End Sub
 
     Private Sub webStunAttackTick()

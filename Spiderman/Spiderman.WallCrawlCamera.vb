@@ -418,8 +418,8 @@ Partial Public Class Spiderman
             If myControl.usingController() Then
                 If useLeftStickForAirCamera Then
                     ' Stick input turns 0.025 degrees per unit, mouse input 0.1 per pixel.
-                    camRotation.Z += myControl.leftSitck.X * -0.025
-                    camRotation.X += myControl.leftSitck.Y * -0.025
+                    camRotation.Z += myControl.leftStick.X * -0.025
+                    camRotation.X += myControl.leftStick.Y * -0.025
                 Else
                     camRotation.Z += myControl.rightStick.X * -0.025
                     camRotation.X += myControl.rightStick.Y * -0.025

@@ -17,7 +17,7 @@ Partial Public Class Spiderman
     Private Shared DisplayMessage As New TDisplayMsg
     'Sound
     Private Shared webSounds As New List(Of NIBSoundPlayer)
-    Private Shared webSoundsRanomList As New List(Of NIBSoundPlayer)
+    Private Shared webSoundsRandomList As New List(Of NIBSoundPlayer)
 
     Private mMenu, mControls, mSuits As Menuz
 

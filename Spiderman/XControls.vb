@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class XControls
 
-    Public leftSitck As System.Drawing.Point
+    Public leftStick As System.Drawing.Point
     Public rightStick As System.Drawing.Point
 
     Private Shared ReadOnly buttonNames() As String = {"A", "B", "X", "Y", "LB", "RB", "LT", "RT", "Back", "Start", "LS", "RS", "DPadUp", "DPadDown", "DPadLeft", "DPadRight"}
@@ -14,7 +14,7 @@ Public Class XControls
         For b As Short = 0 To buttonNames.Length - 1
             If isButtonDown(b, 0) Then Return True
         Next
-        Return Not leftSitck.IsEmpty OrElse Not rightStick.IsEmpty
+        Return Not leftStick.IsEmpty OrElse Not rightStick.IsEmpty
     End Function
 
     Public Function isButtonDown(ByVal button As Short, ByVal pad As Integer) As Boolean
@@ -29,7 +29,7 @@ Public Class XControls
         Dim lx As New GTA.Native.Pointer(GetType(Integer)), ly As New GTA.Native.Pointer(GetType(Integer))
         Dim rx As New GTA.Native.Pointer(GetType(Integer)), ry As New GTA.Native.Pointer(GetType(Integer))
         GTA.Native.Function.Call("GET_POSITION_OF_ANALOGUE_STICKS", pad, lx, ly, rx, ry)
-        leftSitck = New System.Drawing.Point(lx.Value, ly.Value)
+        leftStick = New System.Drawing.Point(lx.Value, ly.Value)
         rightStick = New System.Drawing.Point(rx.Value, ry.Value)
     End Sub
 
