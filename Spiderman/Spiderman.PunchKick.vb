@@ -8,33 +8,33 @@ Partial Public Class Spiderman
     ''' Runs one complete attack: combo stage, target choice, approach, animation, and hits. It
     ''' blocks with Wait() until the animation ends or is cancelled.
     ''' </summary>
-    Private Sub punchAttackTick(Optional bForceAttackPed As Ped = Nothing, Optional bPunchAttack As Boolean = False, Optional bKickAttack As Boolean = False)
+    Private Sub punchAttackTick(Optional forceAttackPed As Ped = Nothing, Optional bPunchAttack As Boolean = False, Optional bKickAttack As Boolean = False)
         ' Swing, wall and landing states block only player-initiated attacks. A forced target
         ' bypasses them.
-        If Not Exists(bForceAttackPed) Then
+        If Not Exists(forceAttackPed) Then
             If bWebSwingInProcess OrElse playerInWall OrElse bPlayLandAnim Then Exit Sub
         End If
 
 
         Dim bPunch, bKick As Boolean
-        Dim offsetPed As Double
-        Dim brokeList As List(Of Ped)
+        Dim animPlaySpeedBonus As Double
+        Dim pedsInReach As List(Of Ped)
         Dim animToPlay, attackAnimName As String
-        Dim animDistanceCheck, animSpeed As Double
+        Dim animHitEnd, animComboTime As Double
         Dim attackedPed As Ped
-        Dim animHitTime2 As Double
+        Dim animHitStart As Double
         Dim damage As Short
-        Dim animDisMulti, zVelOnHit, animDisMultiNPC As Double
+        Dim animPlaySpeed, zVelOnHit, animEndTime As Double
         Dim offsetVel As Vector3
-        Dim xOffsetPed As Double
+        Dim attackHeading As Double
         Dim headingPrePunch As Double
         Dim playerDirection As Vector3
         Dim timeout As Date
         Dim bKickPressed, bPunchPressed As Boolean
         Dim bOK As Boolean
-        Dim offM As Double
+        Dim leapForce As Double
         Dim peds() As Ped
-        Dim vOffset2, vOffsetNPC, vNPC As Vector3
+        Dim leapPos, targetSpot, vNPC As Vector3
 
         bKickPressed = (Game.isKeyPressed(hkKickAttack) OrElse myControl.isButtonDown(xhkKickAttack, 0))
         bPunchPressed = (Game.isKeyPressed(hkPunchAttack) OrElse myControl.isButtonDown(xhkPunchAttack, 0))
@@ -73,7 +73,7 @@ Partial Public Class Spiderman
             If bOK Then Exit Sub
         End If
 
-        If Not Exists(bForceAttackPed) Then
+        If Not Exists(forceAttackPed) Then
             If bKickPressed Then
                 ' Latch: holding a button attacks only once. The latch is cleared only when the
                 ' timing loops below see the button released. Forced attacks skip it.
@@ -89,7 +89,7 @@ Partial Public Class Spiderman
         bKick = bKickPressed OrElse bKickAttack
         bPunch = bPunchPressed OrElse bPunchAttack
 
-        offsetPed = 0
+        animPlaySpeedBonus = 0
 
         If Not (bKick OrElse bPunch) Then Exit Sub
 
@@ -105,9 +105,9 @@ Partial Public Class Spiderman
         End If
 
         If bKickAttack Then
-            offsetPed = 0.4
+            animPlaySpeedBonus = 0.4
         ElseIf bPunchAttack Then
-            offsetPed = 0.7
+            animPlaySpeedBonus = 0.7
         End If
 
         timeInCombat = Now
@@ -116,12 +116,12 @@ Partial Public Class Spiderman
         bDrawTarget = False
 
 
-        animDisMulti = 2.2
-        xOffsetPed = Player.Character.Heading
-        animHitTime2 = 0.22
+        animPlaySpeed = 2.2
+        attackHeading = Player.Character.Heading
+        animHitStart = 0.22
 
-        animDistanceCheck = 0.275
-        animDisMultiNPC = 0.82
+        animHitEnd = 0.275
+        animEndTime = 0.82
         offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeLeft + Vector3.RelativeFront * 3) - Player.Character.Position) * 2
 
 
@@ -130,7 +130,7 @@ Partial Public Class Spiderman
         attackAnimName = "head_left"
 
         damage = 25
-        animSpeed = 0.4
+        animComboTime = 0.4
 
         ' Combo stages run 0, 1, 2, 3, then 1, 2, 3 while presses keep landing inside the window.
         ' A counter left at 3 is reset to 0 here and then incremented, so stage 3 plays the Case
@@ -150,40 +150,40 @@ Partial Public Class Spiderman
 
             ' Forced attacks ignore the combo and use the heaviest punch, or a 50/50 pick between
             ' kick2 and backFlipGround.
-            If Exists(bForceAttackPed) Then
-                animDisMulti = 1
+            If Exists(forceAttackPed) Then
+                animPlaySpeed = 1
                 punchAnimName = "punch3"
-                animHitTime2 = 0.3
-                animDistanceCheck = 0.33
+                animHitStart = 0.3
+                animHitEnd = 0.33
                 offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeTop * 3 + Vector3.RelativeFront * 5) - Player.Character.Position) * 3
                 zVelOnHit = 6
                 attackAnimName = "head_front"
-                animDisMultiNPC = 0.9
+                animEndTime = 0.9
                 damage = 100
-                animSpeed = 0.66
+                animComboTime = 0.66
             Else
                 Select Case comboCounter
                     Case 1
-                        animDisMulti = 1
+                        animPlaySpeed = 1
                         punchAnimName = "punch2"
-                        animHitTime2 = 0.24
-                        animDistanceCheck = 0.3
+                        animHitStart = 0.24
+                        animHitEnd = 0.3
                         attackAnimName = "head_right"
                         offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeRight + Vector3.RelativeFront * 3) - Player.Character.Position) * 2
-                        animDisMultiNPC = 0.9
+                        animEndTime = 0.9
                         damage = 50
-                        animSpeed = 0.43
+                        animComboTime = 0.43
                     Case 2
-                        animDisMulti = 1
+                        animPlaySpeed = 1
                         punchAnimName = "punch3"
-                        animHitTime2 = 0.3
-                        animDistanceCheck = 0.33
+                        animHitStart = 0.3
+                        animHitEnd = 0.33
                         offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeTop * 3 + Vector3.RelativeFront * 5) - Player.Character.Position) * 3
                         zVelOnHit = 6
                         attackAnimName = "head_front"
-                        animDisMultiNPC = 0.9
+                        animEndTime = 0.9
                         damage = 100
-                        animSpeed = 0.66
+                        animComboTime = 0.66
                     Case Else
                         'Default = 0
 
@@ -194,71 +194,71 @@ Partial Public Class Spiderman
             animToPlay = punchAnimName
 
         Else 'bKick 
-            If Exists(bForceAttackPed) Then
+            If Exists(forceAttackPed) Then
                 If TRandom.NextDouble < 0.5 Then
-                    animDisMulti = 1.5
+                    animPlaySpeed = 1.5
                     kickAnimName = "kick2"
-                    animHitTime2 = 0.56
-                    animDistanceCheck = 0.73
+                    animHitStart = 0.56
+                    animHitEnd = 0.73
                     offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeTop * 3 + Vector3.RelativeFront * 5) - Player.Character.Position) * 3
                     zVelOnHit = 6
                     attackAnimName = "head_right"
-                    animDisMultiNPC = 0.99
+                    animEndTime = 0.99
                     damage = 40
-                    animSpeed = 0.79
+                    animComboTime = 0.79
                 Else
                     'backFlipGround
                     kickAnimName = "backFlipGround"
-                    animDisMulti = 1.45
-                    animHitTime2 = 0.25
-                    animDistanceCheck = 0.32
+                    animPlaySpeed = 1.45
+                    animHitStart = 0.25
+                    animHitEnd = 0.32
                     offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeTop + Vector3.RelativeFront * 3) - Player.Character.Position) * 3
                     zVelOnHit = 10
                     attackAnimName = "head_front"
-                    animDisMultiNPC = 0.99
+                    animEndTime = 0.99
                     damage = 200
-                    animSpeed = 0.67
+                    animComboTime = 0.67
 
                 End If
             Else
 
                 Select Case comboCounter
                     Case 1
-                        animDisMulti = 1.5
+                        animPlaySpeed = 1.5
                         kickAnimName = "kick2"
-                        animHitTime2 = 0.56
-                        animDistanceCheck = 0.73
+                        animHitStart = 0.56
+                        animHitEnd = 0.73
                         offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeTop * 3 + Vector3.RelativeFront * 5) - Player.Character.Position) * 3
                         zVelOnHit = 6
                         attackAnimName = "head_right"
-                        animDisMultiNPC = 0.99
+                        animEndTime = 0.99
                         damage = 40
-                        animSpeed = 0.79
+                        animComboTime = 0.79
                     Case 2
                         'backFlipGround
                         kickAnimName = "backFlipGround"
-                        animDisMulti = 1.45
-                        animHitTime2 = 0.25
-                        animDistanceCheck = 0.32
+                        animPlaySpeed = 1.45
+                        animHitStart = 0.25
+                        animHitEnd = 0.32
                         offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeTop + Vector3.RelativeFront * 3) - Player.Character.Position) * 3
                         zVelOnHit = 10
                         attackAnimName = "head_front"
-                        animDisMultiNPC = 0.99
+                        animEndTime = 0.99
                         damage = 200
-                        animSpeed = 0.67
+                        animComboTime = 0.67
                     Case Else
                         'Default = 0
-                        animDisMulti = 1.3
+                        animPlaySpeed = 1.3
 
                         kickAnimName = "kick1"
-                        animHitTime2 = 0.46
-                        animDistanceCheck = 0.52
+                        animHitStart = 0.46
+                        animHitEnd = 0.52
                         offsetVel = Vector3.Normalize(Player.Character.GetOffsetPosition(Vector3.RelativeLeft + Vector3.RelativeFront * 3) - Player.Character.Position) * 2
                         zVelOnHit = 4
                         attackAnimName = "head_left"
-                        animDisMultiNPC = 0.99
+                        animEndTime = 0.99
                         damage = 40
-                        animSpeed = 0.8
+                        animComboTime = 0.8
 
                 End Select
             End If
@@ -267,15 +267,15 @@ Partial Public Class Spiderman
             animToPlay = kickAnimName
         End If
 
-        ' animDisMulti is the value passed to setAnimSpeed, so the optional attack flags speed up
+        ' animPlaySpeed is the value passed to setAnimSpeed, so the optional attack flags speed up
         ' the animation by 0.4 (kick) or 0.7 (punch).
-        animDisMulti += offsetPed
+        animPlaySpeed += animPlaySpeedBonus
 
         ' The upper bound of Random.Next is exclusive, so the spread is -10 to +9. For example,
         ' base 25 gives 15 to 34.
         damage += TRandom.Next(-10, 10)
 
-        brokeList = New List(Of Ped)
+        pedsInReach = New List(Of Ped)
 
         Dim peds1() As Ped = World.GetPeds(Player.Character.Position, 10)
 
@@ -287,7 +287,7 @@ Partial Public Class Spiderman
                 ' Candidates are peds within 10 units, excluding the player, anyone in a vehicle,
                 ' and anyone with negative health.
                 If Exists(attackedPed) AndAlso attackedPed <> Player.Character AndAlso Not Exists(attackedPed.CurrentVehicle) AndAlso attackedPed.Health >= 0 Then
-                    brokeList.Add(attackedPed)
+                    pedsInReach.Add(attackedPed)
                 End If
             Catch
             End Try
@@ -317,12 +317,12 @@ Partial Public Class Spiderman
         ' Target priority is: the last ped hit (kept until it dies or the clear delay passes),
         ' then the forced ped, then targetPed, then the nearest nearby ped in front of the camera.
         If Not Exists(lastPedAttacked) Then
-            If Not Exists(bForceAttackPed) Then
+            If Not Exists(forceAttackPed) Then
                 If Exists(targetPed) Then
                     targetAttackPed = targetPed
                     dist = targetPed.Position.DistanceTo(Player.Character.Position)
                 ElseIf Not Exists(targetVeh) Then
-                    For Each vped As Ped In brokeList
+                    For Each vped As Ped In pedsInReach
                         Try
                             ' A ped is chosen only if it is closer to a point one camera-direction
                             ' unit ahead of the player than to the player, which keeps peds behind
@@ -338,12 +338,12 @@ Partial Public Class Spiderman
                     Next
                 End If
             Else
-                targetAttackPed = bForceAttackPed
+                targetAttackPed = forceAttackPed
                 ' A fixed dist of 2 stays below the 3-unit threshold, so a forced attack always
                 ' takes the close lunge rather than the leap.
                 dist = 2
-                If Not brokeList.Contains(bForceAttackPed) Then
-                    brokeList.Add(bForceAttackPed)
+                If Not pedsInReach.Contains(forceAttackPed) Then
+                    pedsInReach.Add(forceAttackPed)
                 End If
 
             End If
@@ -356,7 +356,7 @@ Partial Public Class Spiderman
         ' the player to face it.
         If Exists(targetAttackPed) AndAlso dist < 3 Then
             offsetVel += (targetAttackPed.Velocity * 0.35)
-            xOffsetPed = Helper.DirectionToHeading(Vector3.Normalize(targetAttackPed.Position - Player.Character.Position))
+            attackHeading = Helper.DirectionToHeading(Vector3.Normalize(targetAttackPed.Position - Player.Character.Position))
         End If
 
         playerDirection = Player.Character.Direction
@@ -365,43 +365,43 @@ Partial Public Class Spiderman
 
         If (Not Exists(targetAttackPed) OrElse dist >= 3) AndAlso animToPlay = "punch1" Then
             headingPrePunch = Player.Character.Heading
-            Player.Character.Heading = xOffsetPed + headingFix
+            Player.Character.Heading = attackHeading + headingFix
         Else
-            Player.Character.Heading = xOffsetPed
+            Player.Character.Heading = attackHeading
             headingPrePunch = Player.Character.Heading
             playerDirection = Player.Character.Direction
         End If
 
         ' Leap branch. A target between 3 and 7 units away, with no targetVeh, is frozen, and the
         ' player jumps to a point 30% of the way plus 1 up. For example, at dist 5 that point is
-        ' 1.5 units along; offM is capped at 5. Each wait phase gives up after 1000 ms multiplied
+        ' 1.5 units along; leapForce is capped at 5. Each wait phase gives up after 1000 ms multiplied
         ' by getTimeScale().
         If Not Exists(targetAttackPed) OrElse dist > 3 Then
             If Not Exists(targetVeh) AndAlso Exists(targetAttackPed) AndAlso dist < 7 Then
                 vNPC = Vector3.Normalize(targetAttackPed.Position - Player.Character.Position)
-                vOffset2 = Player.Character.Position + vNPC * dist * 0.3 + Vector3.WorldUp
-                vOffsetNPC = targetAttackPed.Position
-                offM = dist
-                If offM > 5 Then offM = 5
+                leapPos = Player.Character.Position + vNPC * dist * 0.3 + Vector3.WorldUp
+                targetSpot = targetAttackPed.Position
+                leapForce = dist
+                If leapForce > 5 Then leapForce = 5
                 targetAttackPed.PreventRagdoll = True
                 targetAttackPed.Velocity = Vector3.Zero
                 Player.Character.Heading = Helper.DirectionToHeading(Vector3.Normalize(targetAttackPed.Position - Player.Character.Position))
                 Player.Character.Velocity = Vector3.Zero
-                performJumpAnim(offM, 0.2, Vector3.Normalize(vOffset2 - Player.Character.Position) * dist * 2, True)
+                performJumpAnim(leapForce, 0.2, Vector3.Normalize(leapPos - Player.Character.Position) * dist * 2, True)
 
                 timeout = Now
-                While Player.Character.Position.DistanceTo(vOffset2) > 2 AndAlso Now.Subtract(timeout).TotalMilliseconds < 1000 * getTimeScale()
+                While Player.Character.Position.DistanceTo(leapPos) > 2 AndAlso Now.Subtract(timeout).TotalMilliseconds < 1000 * getTimeScale()
                     Wait(10)
                     takePhotoTick(True)
                 End While
 
                 ' If the target has drifted 2 or more units from where it stood, the dash still
                 ' aims at the original spot.
-                If targetAttackPed.Position.DistanceTo(vOffsetNPC) < 2 Then vOffsetNPC = targetAttackPed.Position
-                changePlayerVelocity(Vector3.Normalize(vOffsetNPC - Player.Character.Position) * dist * 5)
+                If targetAttackPed.Position.DistanceTo(targetSpot) < 2 Then targetSpot = targetAttackPed.Position
+                changePlayerVelocity(Vector3.Normalize(targetSpot - Player.Character.Position) * dist * 5)
 
                 timeout = Now
-                While Player.Character.Position.DistanceTo(vOffsetNPC) > 3 AndAlso Now.Subtract(timeout).TotalMilliseconds < 1000 * getTimeScale()
+                While Player.Character.Position.DistanceTo(targetSpot) > 3 AndAlso Now.Subtract(timeout).TotalMilliseconds < 1000 * getTimeScale()
                     Wait(10)
                     takePhotoTick(True)
                 End While
@@ -415,20 +415,20 @@ Partial Public Class Spiderman
         End If
 
 
-        ' Phases follow animation time. Before animHitTime2 is wind-up, up to animDistanceCheck is
+        ' Phases follow animation time. Before animHitStart is wind-up, up to animHitEnd is
         ' the hit window, and after that is recovery. setAnimSpeed is reapplied every tick.
         myNative.securePlayAnim(Nothing, animSetMain, animToPlay, 8, AnimationFlags.Unknown01)
 
-        myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animDisMulti)
+        myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animPlaySpeed)
 
         Wait(10)
 
 
-        While Player.Character.Animation.isPlaying(animSetMain, animToPlay) AndAlso Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) < animHitTime2
+        While Player.Character.Animation.isPlaying(animSetMain, animToPlay) AndAlso Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) < animHitStart
 
             Wait(10)
 
-            myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animDisMulti)
+            myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animPlaySpeed)
 
             If punchAttackDown Then punchAttackDown = (Game.isKeyPressed(hkPunchAttack) OrElse myControl.isButtonDown(xhkPunchAttack, 0))
             If kickAttackDown Then kickAttackDown = (Game.isKeyPressed(hkKickAttack) OrElse myControl.isButtonDown(xhkKickAttack, 0))
@@ -448,35 +448,35 @@ Partial Public Class Spiderman
             End Try
         Next
 
-        While Player.Character.Animation.isPlaying(animSetMain, animToPlay) AndAlso Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) < animDistanceCheck
+        While Player.Character.Animation.isPlaying(animSetMain, animToPlay) AndAlso Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) < animHitEnd
 
             Wait(10)
 
-            myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animDisMulti)
+            myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animPlaySpeed)
 
-            If Exists(bForceAttackPed) Then
+            If Exists(forceAttackPed) Then
 
                 ' The forced ped is never removed, so it takes a 200-damage hit on every tick it
                 ' stays within 2 units of the point ahead.
-                If bForceAttackPed.Position.DistanceTo(Player.Character.GetOffsetPosition(Vector3.RelativeFront * 0.5)) < 2 Then
+                If forceAttackPed.Position.DistanceTo(Player.Character.GetOffsetPosition(Vector3.RelativeFront * 0.5)) < 2 Then
                     'correct velocity
-                    changePlayerVelocity(getPlayerVelocity() + (Vector3.Normalize(bForceAttackPed.Position - Player.Character.Position) * bForceAttackPed.Position.DistanceTo(Player.Character.Position) * 1.2))
-                    hitPed(bForceAttackPed, offsetVel, 200, attackAnimName)
+                    changePlayerVelocity(getPlayerVelocity() + (Vector3.Normalize(forceAttackPed.Position - Player.Character.Position) * forceAttackPed.Position.DistanceTo(Player.Character.Position) * 1.2))
+                    hitPed(forceAttackPed, offsetVel, 200, attackAnimName)
                 End If
 
             Else
 
                 ' Reverse iteration keeps RemoveAt from skipping entries. Removing each struck ped
                 ' guarantees one hit per ped per attack.
-                For i As Short = brokeList.Count - 1 To 0 Step -1
+                For i As Short = pedsInReach.Count - 1 To 0 Step -1
                     Try
-                        If brokeList(i).Position.DistanceTo(Player.Character.GetOffsetPosition(Vector3.RelativeFront + pedOffset)) < 1 Then
+                        If pedsInReach(i).Position.DistanceTo(Player.Character.GetOffsetPosition(Vector3.RelativeFront + pedOffset)) < 1 Then
 
-                            changePlayerVelocity(getPlayerVelocity() + (Vector3.Normalize(brokeList(i).Position - Player.Character.Position) * brokeList(i).Position.DistanceTo(Player.Character.Position)))
-                            hitPed(brokeList(i), offsetVel, damage, attackAnimName)
-                            lastPedAttacked = brokeList(i)
+                            changePlayerVelocity(getPlayerVelocity() + (Vector3.Normalize(pedsInReach(i).Position - Player.Character.Position) * pedsInReach(i).Position.DistanceTo(Player.Character.Position)))
+                            hitPed(pedsInReach(i), offsetVel, damage, attackAnimName)
+                            lastPedAttacked = pedsInReach(i)
                             bClearLastPedAttacked = False
-                            brokeList.RemoveAt(i)
+                            pedsInReach.RemoveAt(i)
                         End If
                     Catch
                     End Try
@@ -498,14 +498,14 @@ Partial Public Class Spiderman
 
             Wait(10)
 
-            myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animDisMulti)
+            myNative.setAnimSpeed(Nothing, animSetMain.Name, animToPlay, animPlaySpeed)
 
             bPunchPressed = (Game.isKeyPressed(hkPunchAttack) OrElse myControl.isButtonDown(xhkPunchAttack, 0))
             bKickPressed = (Game.isKeyPressed(hkKickAttack) OrElse myControl.isButtonDown(xhkKickAttack, 0))
 
-            ' animDisMultiNPC is the normal end time. A new press after animSpeed cuts the
+            ' animEndTime is the normal end time. A new press after animComboTime cuts the
             ' animation short, which is what lets a combo chain.
-            If Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) > animDisMultiNPC OrElse (Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) > animSpeed AndAlso (bPunchPressed OrElse bKickPressed)) Then
+            If Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) > animEndTime OrElse (Player.Character.Animation.GetCurrentAnimationTime(animSetMain, animToPlay) > animComboTime AndAlso (bPunchPressed OrElse bKickPressed)) Then
                 Exit While
             End If
 
