@@ -482,7 +482,7 @@ Public Class RandomCrimes : Inherits Script
 
         'safety
         If xpoint.DistanceTo2D(Player.Character.Position) > 180.0F Then Return
-        Dim indx1, groupval As Short
+        Dim indx1, weaponPick As Short
         Dim g As GTA.Group = Nothing
         ' Next(7, 13) gives 7 to 12 gang members on foot.
         For indx1 = 1 To TRandom.Next(7, 13)
@@ -512,11 +512,11 @@ Public Class RandomCrimes : Inherits Script
                     ped.Enemy = True
                     ped.Task.ClearAllImmediately()
                     ' Next(1, 11) gives 1 to 10: Uzi 30%, AK47 30%, MP5 40%.
-                    groupval = TRandom.Next(1, 11)
-                    If groupval <= 3 Then
+                    weaponPick = TRandom.Next(1, 11)
+                    If weaponPick <= 3 Then
                         ped.Weapons.Uzi.Ammo = 500
                         ped.Weapons.Uzi.Select()
-                    ElseIf groupval <= 6 Then
+                    ElseIf weaponPick <= 6 Then
                         ped.Weapons.AssaultRifle_AK47.Ammo = 500
                         ped.Weapons.AssaultRifle_AK47.Select()
                     Else
