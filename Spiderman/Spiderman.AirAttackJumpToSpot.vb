@@ -84,8 +84,8 @@ Partial Public Class Spiderman
         Dim animFlags As AnimationFlags = 0
         Dim targetRot As Vector3 = Helper.DirectionToRotation(Vector3.Normalize(targetPed.Position - Player.Character.Position))
 
-        Dim integFrameMax As Double = 0.47
-        Dim integFrameMin As Double = 0.77
+        Dim integFrameStart As Double = 0.47
+        Dim integFrameEnd As Double = 0.77
         ' A 50% roll. When true, the target is ragdolled and pulled toward the player. When false,
         ' the webs aim along the camera from points 1.5 units to each side.
         Dim addSprintIntegration As Boolean = TRandom.NextDouble <= 0.5
@@ -125,7 +125,7 @@ Partial Public Class Spiderman
 
             ' With 2.0, the rewind in the flight loop only fires if the reported clip time passes
             ' 2.0, not 0.77.
-            integFrameMin = 2.0
+            integFrameEnd = 2.0
         End If
 
         changePlayerHeading(Helper.DirectionToHeading(Vector3.Normalize(targetPed.Position - Player.Character.Position)) + addHeadingFix)
@@ -288,10 +288,10 @@ Partial Public Class Spiderman
                     Exit Do
                 End If
 
-                ' Rewinds the clip to integFrameMax each time it passes integFrameMin, so the
+                ' Rewinds the clip to integFrameStart each time it passes integFrameEnd, so the
                 ' flight pose loops for as long as the pull lasts.
-                If Player.Character.Animation.GetCurrentAnimationTime(animSetMain, targetCharAtt) > integFrameMin Then
-                    myNative.setAnimPercent(Nothing, animSetMain.Name, targetCharAtt, integFrameMax)
+                If Player.Character.Animation.GetCurrentAnimationTime(animSetMain, targetCharAtt) > integFrameEnd Then
+                    myNative.setAnimPercent(Nothing, animSetMain.Name, targetCharAtt, integFrameStart)
                 End If
 
                 If addSprintIntegration Then

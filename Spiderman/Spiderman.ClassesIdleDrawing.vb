@@ -311,8 +311,8 @@ Partial Public Class Spiderman
                     End If
                 ElseIf Not bAvoidIdleAnim OrElse bCancelMoveAnim Then
 
-                    Dim dVarWaitIdle As Double = 8
-                    If bCrouched Then dVarWaitIdle = 6
+                    Dim idleBlend As Double = 8
+                    If bCrouched Then idleBlend = 6
 
                     If Not bCrouched AndAlso inCombatAnims() Then
                         If combatStyle = TCombatStyle.fight Then
@@ -321,7 +321,7 @@ Partial Public Class Spiderman
                             myNative.securePlayAnim(Nothing, animSetMain, "idle_combat0", 6, CType(145, AnimationFlags))
                         End If
                     ElseIf bCrouched Then
-                        If Not Player.Character.Animation.isPlaying(animSetMain, "idle_crouched") Then myNative.securePlayAnim(Nothing, animSetMain, "idle_crouched", dVarWaitIdle, CType(145, AnimationFlags))
+                        If Not Player.Character.Animation.isPlaying(animSetMain, "idle_crouched") Then myNative.securePlayAnim(Nothing, animSetMain, "idle_crouched", idleBlend, CType(145, AnimationFlags))
                     ElseIf Not Player.Character.Animation.isPlaying(animSetMain, "idle_normal") Then
                         myNative.securePlayAnim(Nothing, animSetMain, "idle_normal", 6, CType(145, AnimationFlags))
                     End If
@@ -330,9 +330,9 @@ Partial Public Class Spiderman
                 End If
             End If
 
-            Dim headRotoSpeed As Int16 = 45
+            Dim turnOffset As Int16 = 45
             ' On a controller the turn offset follows stick X, e.g. 100 gives 35 degrees.
-            If myControl.usingController() Then headRotoSpeed = CShort(Math.Abs(myControl.leftStick.X) * 0.35)
+            If myControl.usingController() Then turnOffset = CShort(Math.Abs(myControl.leftStick.X) * 0.35)
             Dim playerHeading As Double
             ' While the photo key is down the player's own heading is the base instead of the
             ' camera's.
@@ -341,19 +341,19 @@ Partial Public Class Spiderman
             If bMoveBackward Then
                 desiredPlayerHeading = playerHeading - 180
                 If bMoveRight Then
-                    desiredPlayerHeading += headRotoSpeed
+                    desiredPlayerHeading += turnOffset
                 ElseIf bMoveLeft Then
-                    desiredPlayerHeading -= headRotoSpeed
+                    desiredPlayerHeading -= turnOffset
                 End If
             Else
                 desiredPlayerHeading = playerHeading
                 If bMoveLeft Then
                     ' Left alone turns 90 degrees; with forward the net offset is 45 degrees.
-                    desiredPlayerHeading += headRotoSpeed * 2
-                    If bMoveForward Then desiredPlayerHeading -= headRotoSpeed
+                    desiredPlayerHeading += turnOffset * 2
+                    If bMoveForward Then desiredPlayerHeading -= turnOffset
                 ElseIf bMoveRight Then
-                    desiredPlayerHeading -= headRotoSpeed * 2
-                    If bMoveForward Then desiredPlayerHeading += headRotoSpeed
+                    desiredPlayerHeading -= turnOffset * 2
+                    If bMoveForward Then desiredPlayerHeading += turnOffset
                 End If
             End If
 

@@ -379,21 +379,21 @@ Partial Public Class Spiderman
                 bWebStunInProgress = True
                 bWebStunWaitFinish = False
             Else
-                Dim tmpVec3, tmpVec As Vector3
+                Dim shootDir, shootRotation As Vector3
 
                 If Exists(targetPed) AndAlso (targetPed.Position.DistanceTo(Player.Character.Position) > 3) Then
                     ' Aims at the head with a random lead of 0 to 1 times the target's velocity.
-                    tmpVec3 = Vector3.Normalize(targetPed.GetBonePosition(Bone.Head) + targetPed.Velocity * TRandom.NextDouble() - Player.Character.GetBonePosition(Bone.RightHand))
+                    shootDir = Vector3.Normalize(targetPed.GetBonePosition(Bone.Head) + targetPed.Velocity * TRandom.NextDouble() - Player.Character.GetBonePosition(Bone.RightHand))
                 Else
                     If bTakePhotoDown Then
-                        tmpVec = Helper.DirectionToRotation(Player.Character.Direction, 0)
+                        shootRotation = Helper.DirectionToRotation(Player.Character.Direction, 0)
                     Else
-                        tmpVec = Game.CurrentCamera.Rotation
-                        tmpVec.X += 2
-                        tmpVec.Z -= 2
+                        shootRotation = Game.CurrentCamera.Rotation
+                        shootRotation.X += 2
+                        shootRotation.Z -= 2
                     End If
 
-                    tmpVec3 = Helper.RotationToDirection(tmpVec)
+                    shootDir = Helper.RotationToDirection(shootRotation)
                 End If
 
                 If Not bTakePhotoDown Then changePlayerHeading(GTA.Game.CurrentCamera.Heading)
@@ -407,7 +407,7 @@ Partial Public Class Spiderman
                     Try
                         Dim tmpWebStunObj As TWebStunObj
 
-                        tmpWebStunObj = New TWebStunObj(tmpVec3)
+                        tmpWebStunObj = New TWebStunObj(shootDir)
                     Catch
                     End Try
                 End If
@@ -461,7 +461,7 @@ Partial Public Class Spiderman
             If GTA.Game.isKeyPressed(hkThrowVehicle) OrElse myControl.isButtonDown(xhkThrowVehicle, 0) Then
                 ' A model at least 7 long counts as large; its throw force is cut to a tenth.
                 Dim isLargeVehicle As Boolean = (vehToThrow.Model.GetDimensions.Length >= 7.0F)
-                Dim bnc As Boolean = True
+                Dim bScareNearby As Boolean = True
 
                 bDrawTarget = False
 
@@ -469,14 +469,14 @@ Partial Public Class Spiderman
                     Try
                         ' If any enemy is inside, nearby peds are not scared.
                         If Exists(p) AndAlso p.CurrentVehicle = vehToThrow AndAlso isAEnemy(p) Then
-                            bnc = False
+                            bScareNearby = False
                             Exit For
                         End If
                     Catch
                     End Try
                 Next
 
-                If Not isLargeVehicle AndAlso bnc Then scarePeds(Nothing)
+                If Not isLargeVehicle AndAlso bScareNearby Then scarePeds(Nothing)
                 changePlayerHeading(Helper.DirectionToHeading(Vector3.Normalize(vehToThrow.Position - Player.Character.Position)))
 
                 myNative.securePlayAnim(Nothing, animSetMain, "throw_car", 8.0D, AnimationFlags.Unknown01)

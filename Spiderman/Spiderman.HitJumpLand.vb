@@ -82,14 +82,14 @@ Partial Public Class Spiderman
                 Player.Character.FreezePosition = False
 
 
-                Dim can As Boolean = False
+                Dim bCanSprintJump As Boolean = False
                 Dim vel As Vector3 = getPlayerVelocity()
                 vel.Z = 0
 
                 bSprintJumpInProcess = False
                 ' A sprint jump needs sprint held and a speed above 12.
                 If bSprint AndAlso (Player.Character.Velocity.Length > 12) Then
-                    can = True
+                    bCanSprintJump = True
                 End If
 
 
@@ -124,7 +124,7 @@ Partial Public Class Spiderman
                 ' sprint jump only marks the player airborne and starts the landTick sequence.
                 If bJumpFromHigh Then
                     applyForceToPlayer(Player.Character.Direction * 1.5 + Vector3.WorldUp * 3, Vector3.Zero, False)
-                ElseIf can Then
+                ElseIf bCanSprintJump Then
                     tmpIsInAir = True
                     targetGround = Vector3.Zero
                     bSprintJumpInProcess = True
@@ -377,7 +377,7 @@ Partial Public Class Spiderman
 
 
     Public Shared Function getAObject(ByRef tmpO As GTA.Object, ByVal sModel As String) As Boolean
-        Dim justCreated As Boolean = False
+        Dim justAcquired As Boolean = False
 
         If tmpO Is Nothing Then
             For Each o As GTA.Object In GTA.World.GetAllObjects(sModel)
@@ -386,7 +386,7 @@ Partial Public Class Spiderman
                     ' claim the same object.
                     If Not o Is Nothing AndAlso Not protectedObjectsList.Contains(o) Then
                         tmpO = o
-                        justCreated = True
+                        justAcquired = True
                         Exit For
                     End If
                 Catch ex As Exception
@@ -395,14 +395,14 @@ Partial Public Class Spiderman
             If tmpO Is Nothing Then
                 ' A new object is spawned on the ground 10 units behind the camera.
                 tmpO = GTA.World.CreateObject(sModel, SomeNativeCalls.getGroundPos(Game.CurrentCamera.Position - Game.CurrentCamera.Direction * 10, False))
-                justCreated = True
+                justAcquired = True
             End If
         End If
 
         If Not tmpO Is Nothing Then
             ' Only objects newly acquired here are detached, hidden and made non-colliding.
             ' Objects passed in keep their state.
-            If justCreated Then
+            If justAcquired Then
                 tmpO.Detach()
                 tmpO.Visible = False
                 tmpO.Collision = False
@@ -414,7 +414,7 @@ Partial Public Class Spiderman
 
         ' True only when an object was taken from the world or created in this call. It is False
         ' when tmpO was already set.
-        Return justCreated AndAlso Not tmpO Is Nothing
+        Return justAcquired AndAlso Not tmpO Is Nothing
     End Function
 
     Private Sub targetVisualTick()

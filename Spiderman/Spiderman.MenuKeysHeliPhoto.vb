@@ -282,16 +282,16 @@ Partial Public Class Spiderman
                 camTick(0, True)
                 ' The web model's animation time follows the current distance to the helicopter.
                 If Exists(webSwingModelRight) Then setWebObjectAnimTime(webSwingModelRight, getWebMaxAnimTime(Player.Character.Position.DistanceTo(helicopterHangOn.Position)))
-                Dim poy As GTA.Vector3 = helicopterHangOn.Position + helicopterHangOnAttachOffset
+                Dim hangPos As GTA.Vector3 = helicopterHangOn.Position + helicopterHangOnAttachOffset
                 ' The target point sits 2 units behind the helicopter along its heading. It keeps
                 ' only the vertical part of the attach offset.
-                poy.X = helicopterHangOn.Position.X
-                poy.Y = helicopterHangOn.Position.Y
-                poy.X = poy.X - (helicopterHangOn.Direction.X * 2)
-                poy.Y = poy.Y - (helicopterHangOn.Direction.Y * 2)
+                hangPos.X = helicopterHangOn.Position.X
+                hangPos.Y = helicopterHangOn.Position.Y
+                hangPos.X = hangPos.X - (helicopterHangOn.Direction.X * 2)
+                hangPos.Y = hangPos.Y - (helicopterHangOn.Direction.Y * 2)
 
                 ' Velocity is proportional to the gap. Being 0.5 units off gives a speed of 10.
-                Player.Character.Velocity = (poy - Player.Character.Position) * 20
+                Player.Character.Velocity = (hangPos - Player.Character.Position) * 20
                 ' Each tick closes 10% of the heading difference to the helicopter.
                 Player.Character.Heading += SomeNativeCalls.headingDiff(helicopterHangOn.Heading, Player.Character.Heading) * 0.1
                 Dim dtNow As Date = Now
@@ -301,7 +301,7 @@ Partial Public Class Spiderman
                 If ts.TotalMilliseconds > 2000 * getTimeScale() Then
                     ' The ride ends when the distance to the target differs from the starting
                     ' distance by more than 10.
-                    If Math.Abs(Player.Character.Position.DistanceTo(poy) - helicopterHangOnStartDist) > 10 Then
+                    If Math.Abs(Player.Character.Position.DistanceTo(hangPos) - helicopterHangOnStartDist) > 10 Then
                         Throw New Exception("dist")
                     End If
                 End If

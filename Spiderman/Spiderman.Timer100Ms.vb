@@ -297,40 +297,40 @@ Partial Public Class Spiderman
     ''' </summary>
     Private Function getCrawlStartSpeed()
 
-        Dim crrLastCrawlAnim As String = lastCrawlAnimAux
+        Dim prevCrawlAnim As String = lastCrawlAnimAux
         lastCrawlAnimAux = lastCrawlAnim
-        If lastCrawlAnim <> "" AndAlso crrLastCrawlAnim <> "" Then
+        If lastCrawlAnim <> "" AndAlso prevCrawlAnim <> "" Then
             If (lastCrawlAnimAux = "wallrun" OrElse lastCrawlAnimAux = "wallrunleft" OrElse _
                 lastCrawlAnimAux = "wallrunright") AndAlso _
-                (crrLastCrawlAnim = "wallrun" OrElse crrLastCrawlAnim = "wallrunleft" OrElse _
-                crrLastCrawlAnim = "wallrunright") Then
+                (prevCrawlAnim = "wallrun" OrElse prevCrawlAnim = "wallrunleft" OrElse _
+                prevCrawlAnim = "wallrunright") Then
                 Return 6
             ElseIf (lastCrawlAnimAux = "wallrun" OrElse lastCrawlAnimAux = "wallrunleft" OrElse _
                 lastCrawlAnimAux = "wallrunright") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_up" AndAlso crrLastCrawlAnim = "crawl_down") Then
+            ElseIf (lastCrawlAnim = "crawl_up" AndAlso prevCrawlAnim = "crawl_down") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_down" AndAlso crrLastCrawlAnim = "crawl_up") Then
+            ElseIf (lastCrawlAnim = "crawl_down" AndAlso prevCrawlAnim = "crawl_up") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_l" AndAlso crrLastCrawlAnim = "crawl_r") Then
+            ElseIf (lastCrawlAnim = "crawl_l" AndAlso prevCrawlAnim = "crawl_r") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_r" AndAlso crrLastCrawlAnim = "crawl_l") Then
+            ElseIf (lastCrawlAnim = "crawl_r" AndAlso prevCrawlAnim = "crawl_l") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_45" AndAlso crrLastCrawlAnim = "crawl_down120") Then
+            ElseIf (lastCrawlAnim = "crawl_45" AndAlso prevCrawlAnim = "crawl_down120") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_down120" AndAlso crrLastCrawlAnim = "crawl_45") Then
+            ElseIf (lastCrawlAnim = "crawl_down120" AndAlso prevCrawlAnim = "crawl_45") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_120" AndAlso crrLastCrawlAnim = "crawl_down45") Then
+            ElseIf (lastCrawlAnim = "crawl_120" AndAlso prevCrawlAnim = "crawl_down45") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_down45" AndAlso crrLastCrawlAnim = "crawl_120") Then
+            ElseIf (lastCrawlAnim = "crawl_down45" AndAlso prevCrawlAnim = "crawl_120") Then
                 Return 2
-            ElseIf (lastCrawlAnim = "crawl_45" AndAlso crrLastCrawlAnim = "crawl_120") Then
+            ElseIf (lastCrawlAnim = "crawl_45" AndAlso prevCrawlAnim = "crawl_120") Then
                 Return 4
-            ElseIf (lastCrawlAnim = "crawl_120" AndAlso crrLastCrawlAnim = "crawl_45") Then
+            ElseIf (lastCrawlAnim = "crawl_120" AndAlso prevCrawlAnim = "crawl_45") Then
                 Return 4
-            ElseIf (lastCrawlAnim = "crawl_down45" AndAlso crrLastCrawlAnim = "crawl_down120") Then
+            ElseIf (lastCrawlAnim = "crawl_down45" AndAlso prevCrawlAnim = "crawl_down120") Then
                 Return 4
-            ElseIf (lastCrawlAnim = "crawl_down120" AndAlso crrLastCrawlAnim = "crawl_down45") Then
+            ElseIf (lastCrawlAnim = "crawl_down120" AndAlso prevCrawlAnim = "crawl_down45") Then
                 Return 4
             ElseIf (lastCrawlAnim = "idle_crawl_down") Then
                 Return 2

@@ -154,9 +154,8 @@ Partial Public Class Spiderman
             Dim animRealTime As New Pointer(GetType(Single))
             Dim webStartTime As DateTime = Now
             Dim bAnimTimeMax As Boolean = False
-            ' This holds the camera rotation, not a position, so a web with no ped keeps the first
-            ' aim.
-            Dim targetPosition As Vector3 = Game.CurrentCamera.Rotation
+            ' The camera rotation at the start, so a web with no ped keeps the first aim.
+            Dim targetRotation As Vector3 = Game.CurrentCamera.Rotation
             ' The web is held while the key or button is down or the web object is still
             ' animating, but never longer than 500 ms scaled.
             Do While (Game.IsKeyPressed(hkWebShoot) OrElse myControl.IsButtonDown(xhkWebShoot, 0) OrElse [Function].Call(Of Boolean)("IS_OBJECT_PLAYING_ANIM", webSwingModelRight, "webshoot_o", animSetMain.Name)) AndAlso Now.Subtract(webStartTime).TotalMilliseconds < 500 * getTimeScale()
@@ -173,7 +172,7 @@ Partial Public Class Spiderman
                 bCanKickAttack = bDirectKick OrElse Game.IsKeyPressed(hkKickAttack) OrElse myControl.IsButtonDown(xhkKickAttack, 0)
 
                 If Not Exists(targetPed) Then
-                    webSwingModelRight.Rotation = targetPosition
+                    webSwingModelRight.Rotation = targetRotation
                 Else
                     webSwingModelRight.Rotation = Helper.DirectionToRotation(Vector3.Normalize(targetPed.Position - webSwingModelRight.Position), 0)
                     Dim webTargetDistance As Double = targetPed.Position.DistanceTo(webSwingModelRight.Position)
@@ -205,8 +204,8 @@ Partial Public Class Spiderman
         End If
 
         If bWeaponShoot OrElse bWeaponDisarm Then
-            Dim increaseModel As Date = Now
-            Do While Now.Subtract(increaseModel).TotalMilliseconds < 200 * getTimeScale()
+            Dim holdStartTime As Date = Now
+            Do While Now.Subtract(holdStartTime).TotalMilliseconds < 200 * getTimeScale()
                 Wait(10)
 
                 If Exists(webSwingModelRight) AndAlso Exists(targetPed) Then webSwingModelRight.Rotation = Helper.DirectionToRotation(Vector3.Normalize(targetPed.Position - webSwingModelRight.Position), 0)
