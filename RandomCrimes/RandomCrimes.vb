@@ -199,15 +199,13 @@ Public Class RandomCrimes : Inherits Script
 
     Private Sub createRandomCrime1()
         'this = platoon style, 2 veicles, 1st car, 2nd patriot 3-4 criminals
-        Dim xpoint As Vector3
-        xpoint = GTA.World.GetNextPositionOnPavement(Player.Character.Position.ToGround.Around(50.0F))
+        Dim xpoint As Vector3 = GTA.World.GetNextPositionOnPavement(Player.Character.Position.ToGround.Around(50.0F))
 
         'safety
         If xpoint.DistanceTo2D(Player.Character.Position) > 180.0F Then Return
         ' Collision is requested at the spawn point before the ped is created there.
         World.TriggerCollisionsAt(xpoint)
-        Dim ped1 As GTA.Ped = Nothing
-        ped1 = GTA.World.CreatePed(pickACriminalModel, xpoint)
+        Dim ped1 As GTA.Ped = GTA.World.CreatePed(pickACriminalModel, xpoint)
 
         If Exists(ped1) Then
             Try
@@ -236,7 +234,6 @@ Public Class RandomCrimes : Inherits Script
                 Native.Function.Call("SET_CHAR_DROWNS_IN_SINKING_VEHICLE", ped1, True)
                 Native.Function.Call("SET_CHAR_DROWNS_IN_WATER", ped1, True)
                 'find a valid car AROUND XXX
-                Dim pm1 As Double = TRandom.NextDouble()
                 Dim bCarSeatedAround As Boolean = False
                 ' Takes the first existing vehicle within 50 units with no driver, whatever its type.
                 Dim vcars() As GTA.Vehicle = World.GetVehicles(ped1.Position, 50.0F)
@@ -353,8 +350,7 @@ Public Class RandomCrimes : Inherits Script
 
     Private Sub createRandomCrime2()
         '2 veicles but with 1 PED per vehicle
-        Dim xpoint As Vector3
-        xpoint = GTA.World.GetNextPositionOnPavement(Player.Character.Position.ToGround.Around(50.0F))
+        Dim xpoint As Vector3 = GTA.World.GetNextPositionOnPavement(Player.Character.Position.ToGround.Around(50.0F))
 
         'safety
         If xpoint.DistanceTo2D(Player.Character.Position) > 180.0F Then Return
@@ -362,8 +358,7 @@ Public Class RandomCrimes : Inherits Script
         ' Next(2, 4) gives 2 or 3 bikes, each with one rider and one passenger.
         For indx1 As Short = 1 To TRandom.Next(2, 4)
             World.TriggerCollisionsAt(xpoint)
-            Dim ped1 As GTA.Ped = Nothing
-            ped1 = GTA.World.CreatePed(pickACriminalModel, xpoint)
+            Dim ped1 As GTA.Ped = GTA.World.CreatePed(pickACriminalModel, xpoint)
 
             If Exists(ped1) Then
                 Try
@@ -385,7 +380,6 @@ Public Class RandomCrimes : Inherits Script
                     Native.Function.Call("SET_CHAR_DROWNS_IN_SINKING_VEHICLE", ped1, True)
                     Native.Function.Call("SET_CHAR_DROWNS_IN_WATER", ped1, True)
                     'find a valid car AROUND XXX
-                    Dim pm1 As Double = TRandom.NextDouble()
                     Dim bCarSeatedAround As Boolean = False
                     Dim vcars() As GTA.Vehicle = World.GetVehicles(ped1.Position, 50.0F)
                     For indx = 0 To vcars.Length - 1
@@ -477,8 +471,7 @@ Public Class RandomCrimes : Inherits Script
     End Sub
 
     Private Sub createRandomCrime3()
-        Dim xpoint As Vector3
-        xpoint = GTA.World.GetNextPositionOnPavement(Player.Character.Position.ToGround.Around(50.0F))
+        Dim xpoint As Vector3 = GTA.World.GetNextPositionOnPavement(Player.Character.Position.ToGround.Around(50.0F))
 
         'safety
         If xpoint.DistanceTo2D(Player.Character.Position) > 180.0F Then Return
@@ -491,8 +484,7 @@ Public Class RandomCrimes : Inherits Script
                 ' by step.
                 xpoint = xpoint.Around(2.0F)
                 World.TriggerCollisionsAt(xpoint)
-                Dim ped As GTA.Ped = Nothing
-                ped = GTA.World.CreatePed(pickACriminalModel, xpoint)
+                Dim ped As GTA.Ped = GTA.World.CreatePed(pickACriminalModel, xpoint)
 
                 If Exists(ped) Then
                     criminalsList.Add(ped)
