@@ -210,7 +210,7 @@ Partial Public Class Spiderman
         If Not playerInWall AndAlso helicopterHangOnStartup AndAlso Not bWebStunInProgress AndAlso Game.isGameKeyPressed(CType(21, GameKey)) Then
             timeAvoidAnims = Now
             Player.Character.Task.ClearAllImmediately()
-            Player.Character.Animation.Play(animSetMain, "", 8, CType(1, AnimationFlags))
+            Player.Character.Animation.Play(animSetMain, "", 8, AnimationFlags.Unknown01)
         End If
 
         ' No movement or idle animation handling while in water or for 5000 ms (scaled) after

@@ -227,7 +227,7 @@ Partial Public Class Spiderman
 
                     Player.Character.Heading = touchedVehicle.Heading
 
-                    Native.Function.Call("ATTACH_PED_TO_CAR", Player.Character, touchedVehicle, False, CSng(tmpOffset.X), CSng(tmpOffset.Y), CSng(tmpOffset.Z), 0, 0, True, True)
+                    Native.Function.Call("ATTACH_PED_TO_CAR", Player.Character, touchedVehicle, False, tmpOffset.X, tmpOffset.Y, tmpOffset.Z, 0, 0, True, True)
 
                     myNative.securePlayAnim(Nothing, animSetMain, "ripLeftPedFromCar", 8.0D, AnimationFlags.Unknown01)
                     myNative.setAnimSpeed(Nothing, animSetMain.Name, "ripLeftPedFromCar", 1.0)
@@ -405,9 +405,7 @@ Partial Public Class Spiderman
                     bWebStunWaitFinish = True
 
                     Try
-                        Dim tmpWebStunObj As TWebStunObj
-
-                        tmpWebStunObj = New TWebStunObj(shootDir)
+                        Dim tmpWebStunObj As New TWebStunObj(shootDir)
                     Catch
                     End Try
                 End If

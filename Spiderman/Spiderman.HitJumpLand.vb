@@ -83,9 +83,6 @@ Partial Public Class Spiderman
 
 
                 Dim bCanSprintJump As Boolean = False
-                Dim vel As Vector3 = getPlayerVelocity()
-                vel.Z = 0
-
                 bSprintJumpInProcess = False
                 ' A sprint jump needs sprint held and a speed above 12.
                 If bSprint AndAlso (Player.Character.Velocity.Length > 12) Then

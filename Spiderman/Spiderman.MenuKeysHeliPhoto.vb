@@ -40,9 +40,7 @@ Partial Public Class Spiderman
                     mSuits.Hide()
                     mMenu.Show()
                 Else
-                    Dim amodel As TSuit
-                    amodel = mSuits.actualItem.oVariable
-                    changePlayerModel(amodel)
+                    changePlayerModel(mSuits.actualItem.oVariable)
                 End If
             ElseIf key = System.Windows.Forms.Keys.Back Then
                 mSuits.Hide()
@@ -294,11 +292,9 @@ Partial Public Class Spiderman
                 Player.Character.Velocity = (hangPos - Player.Character.Position) * 20
                 ' Each tick closes 10% of the heading difference to the helicopter.
                 Player.Character.Heading += SomeNativeCalls.headingDiff(helicopterHangOn.Heading, Player.Character.Heading) * 0.1
-                Dim dtNow As Date = Now
-                Dim ts As System.TimeSpan = dtNow.Subtract(timeNotHelicopterHangOn)
                 ' The distance check waits 2000 ms scaled by the time scale. At time scale 0.5
                 ' that is 1000 ms, counted from the last tick with no helicopter.
-                If ts.TotalMilliseconds > 2000 * getTimeScale() Then
+                If Now.Subtract(timeNotHelicopterHangOn).TotalMilliseconds > 2000 * getTimeScale() Then
                     ' The ride ends when the distance to the target differs from the starting
                     ' distance by more than 10.
                     If Math.Abs(Player.Character.Position.DistanceTo(hangPos) - helicopterHangOnStartDist) > 10 Then
@@ -430,9 +426,7 @@ Partial Public Class Spiderman
             msg("", 10)
             msgEx("", 10)
             Player.CanControlCharacter = False
-            Dim dtNow As Date = Now
-            Dim ts As System.TimeSpan = dtNow.Subtract(Me.timeWaitTakeAPhoto)
-            If ts.TotalMilliseconds > 100 Then
+            If Now.Subtract(Me.timeWaitTakeAPhoto).TotalMilliseconds > 100 Then
                 Me.bTakeAPhotoInProcess = False
                 If Exists(photoSound) Then photoSound.play(True)
                 SomeNativeCalls.TakeScreenShot(True, Me.photoFileName)

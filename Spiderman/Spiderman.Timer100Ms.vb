@@ -68,7 +68,7 @@ Partial Public Class Spiderman
                 ' non-bike vehicle, or a bike with no rider found, sets bNotFound and skips all
                 ' attacks.
                 If Exists(targetVeh) OrElse (Exists(targetPed) AndAlso Exists(targetPed.CurrentVehicle) AndAlso targetPed.CurrentVehicle = targetVeh) Then
-                    If Exists(targetVeh) AndAlso targetVeh.Model.isBike Then bVehicleIsBike = True Else bVehicleIsBike = False
+                    bVehicleIsBike = Exists(targetVeh) AndAlso targetVeh.Model.isBike
                     If bVehicleIsBike Then
                         Dim bFound As Boolean = False
                         For Each p As Ped In World.GetPeds(targetVeh.Position, 3)

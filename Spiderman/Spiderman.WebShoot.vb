@@ -22,11 +22,10 @@ Partial Public Class Spiderman
         ' No web shot while a jump launch anim plays, unless a vehicle is the target.
         If Not Exists(targetVeh) AndAlso (Player.Character.Animation.IsPlaying(animSetMain, "jump1_launch0") OrElse Player.Character.Animation.IsPlaying(animSetMain, "jump1_launch")) Then Return
 
-        Dim bIsAttackingVehicle As Boolean = False
         ' A bike counts as a vehicle attack only if a rider other than the player is within 3
         ' units. That rider becomes targetPed. Errors on single peds are swallowed so the scan
         ' goes on.
-        If Exists(targetVeh) AndAlso targetVeh.Model.IsBike Then bIsAttackingVehicle = True
+        Dim bIsAttackingVehicle As Boolean = Exists(targetVeh) AndAlso targetVeh.Model.IsBike
         If bIsAttackingVehicle Then
             Dim tmpPeds() As Ped = World.GetPeds(targetVeh.Position, 3.0F)
             Dim i As Integer
@@ -355,7 +354,7 @@ Partial Public Class Spiderman
         ' Durations are stretched as the game slows: this returns 2 minus the time scale. At scale
         ' 1 the factor is 1; at 0.5 it is 1.5, so a 500 ms limit becomes 750 ms. At scale 0 it is
         ' 2, and at scale 2 or above it is 0 or negative, so every timed loop ends at once.
-        Return 1 + ((1 - 1 * currentTimeScale))
+        Return 2 - currentTimeScale
     End Function
 
     Private Sub playWebObjectAnim(ByVal obj As GTA.Object, ByVal speed As Double)
