@@ -35,22 +35,18 @@ Partial Public Class Spiderman
         getGroundDistTick()
 
         'Get Target Ped
-        Dim isTargetVehSit As Boolean = False
         ' For a bike, the first ped within 3 units sitting on it becomes the target, never the
         ' player himself. Errors for a single ped are swallowed.
         If Exists(targetVeh) AndAlso targetVeh.Model.isBike Then
-            Dim bFoundPed As Boolean = False
             For Each nearPed As Ped In World.GetPeds(targetVeh.Position, 3.0F)
                 Try
                     If Exists(nearPed) AndAlso nearPed.CurrentVehicle = targetVeh AndAlso nearPed <> Player.Character Then
-                        bFoundPed = True
                         targetPed = nearPed
                         Exit For
                     End If
                 Catch
                 End Try
             Next
-            isTargetVehSit = bFoundPed
         End If
 
         ' Runs after the bike search, so a rider found there can serve as target. Aborts when the
@@ -88,7 +84,7 @@ Partial Public Class Spiderman
         Dim integFrameEnd As Double = 0.77
         ' A 50% roll. When true, the target is ragdolled and pulled toward the player. When false,
         ' the webs aim along the camera from points 1.5 units to each side.
-        Dim addSprintIntegration As Boolean = TRandom.NextDouble <= 0.5
+        Dim bPullTarget As Boolean = TRandom.NextDouble <= 0.5
         Dim addHeadingFix As Double = headingFix
 
         Dim integPlayAnimMid As Double = 0
@@ -130,7 +126,7 @@ Partial Public Class Spiderman
 
         changePlayerHeading(Helper.DirectionToHeading(Vector3.Normalize(targetPed.Position - Player.Character.Position)) + addHeadingFix)
 
-        If Not addSprintIntegration Then
+        If Not bPullTarget Then
             webTargetLeft = Player.Character.GetOffsetPosition(Vector3.RelativeLeft * 1.5) + Game.CurrentCamera.Direction * (targetPed.Position.DistanceTo(Player.Character.Position))
             webTargetRight = Player.Character.GetOffsetPosition(Vector3.RelativeRight * 1.5) + Game.CurrentCamera.Direction * (targetPed.Position.DistanceTo(Player.Character.Position))
         End If
@@ -171,12 +167,12 @@ Partial Public Class Spiderman
             If targetPed.Health <= 200 Then
                 [Function].Call("ON_FIRE_SCREAM", targetPed)
 
-                If addSprintIntegration Then
+                If bPullTarget Then
                     targetPed.PreventRagdoll = False
                     targetPed.ForceRagdoll(2000, True)
                 End If
             Else
-                addSprintIntegration = False
+                bPullTarget = False
             End If
         End If
 
@@ -239,7 +235,7 @@ Partial Public Class Spiderman
             dirToTarget = Vector3.Normalize(targetPed.Position - Player.Character.Position)
         End If
 
-        If addSprintIntegration Then
+        If bPullTarget Then
             targetPed.PreventRagdoll = False
             targetPed.ForceRagdoll(5000, True)
         End If
@@ -294,7 +290,7 @@ Partial Public Class Spiderman
                     myNative.setAnimPercent(Nothing, animSetMain.Name, targetCharAtt, integFrameStart)
                 End If
 
-                If addSprintIntegration Then
+                If bPullTarget Then
                     targetPed.ApplyForce(Vector3.Normalize(Player.Character.Position - targetPed.Position) * 5.0 * getAttackPhysicsForce(targetPed))
                 End If
             Else

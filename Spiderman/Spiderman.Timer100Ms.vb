@@ -12,8 +12,8 @@ Partial Public Class Spiderman
         Dim idx As Integer
         If Not actualPhotoOnScreen Is Nothing Then
             If Game.isKeyPressed(Keys.Delete) Then
-                Dim timeOut As Short = CShort(3 - (Now.Subtract(timeDeletingPhoto).TotalSeconds))
-                If timeOut <= 0 Then
+                Dim secondsLeft As Short = CShort(3 - (Now.Subtract(timeDeletingPhoto).TotalSeconds))
+                If secondsLeft <= 0 Then
                     ' The index is read before removal, so the next photo moves into this slot. If
                     ' the last photo was deleted, idx is past the end and no photo stays on screen.
                     ' If the photo is not deleted, it stays on screen.
@@ -41,7 +41,7 @@ Partial Public Class Spiderman
                         actualPhotoOnScreen = photos(idx)
                     End If
                 Else
-                    msg("Deleting the photo in " & CStr(timeOut) & " sec.", 200)
+                    msg("Deleting the photo in " & CStr(secondsLeft) & " sec.", 200)
                 End If
             Else
                 timeDeletingPhoto = Now
